@@ -84,7 +84,7 @@ Public NotInheritable Class Connection
             ___BRDebug.Append(Temp)
             Dim BindEl As New ReliableSessionBindingElement() With {.MaxPendingChannels = 16384}
             Dim R As New OptionalReliableSession(BindEl) With {.Enabled = True, .InactivityTimeout = TimeSpan.MaxValue}
-            ServerBinding.ReliableSession = R
+            Hardware.SetReliableSession(ServerBinding, R)
             ServerBinding.CloseTimeout = TimeSpan.FromSeconds(10)
             ServerBinding.OpenTimeout = TimeSpan.FromSeconds(10)
             ServerBinding.SendTimeout = TimeSpan.FromSeconds(10)

@@ -50,6 +50,15 @@ Public NotInheritable Class Hardware
     End Select
   End Function
 
+  ''' <summary>
+  ''' Gives the binding its reliable session settings where the runtime lets them be set (Mono's
+  ''' NetTcpBinding has no setter for ReliableSession, and there the binding keeps its own).
+  ''' </summary>
+  Public Shared Sub SetReliableSession(binding As ServiceModel.NetTcpBinding, session As ServiceModel.OptionalReliableSession)
+    Dim setter As Reflection.MethodInfo = GetType(ServiceModel.NetTcpBinding).GetProperty("ReliableSession")?.GetSetMethod()
+    setter?.Invoke(binding, {session})
+  End Sub
+
   Public Shared Sub InitDebug(ByVal customFilePart As String)
     ' GetCommandLineArgs puts the program path first, so the debug setup receives it along with
     ' the real arguments.

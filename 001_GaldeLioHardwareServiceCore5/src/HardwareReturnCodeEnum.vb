@@ -40,4 +40,6 @@ Public Enum HardwareReturnCodeEnum
     TimedOut = 116
     <Description("Permission Denied")>
     PermissionDenied = 117
+    <Description("General Failure")>
+    FAIL_GENERAL = 118
 End Enum

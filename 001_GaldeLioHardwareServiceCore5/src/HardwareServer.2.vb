@@ -18,7 +18,7 @@ Partial Public NotInheritable Class HardwareServer
     Public Event Closed As ClosedEventHandler
     Public WithEvents MetricsWatcher As Metrics.ObjectWatcher
     Friend Shared Property Instance As HardwareServer
-    Friend Shared ReadOnly Property LogFileAgeDays As Integer
+    Friend Shared ReadOnly Property LogFileAgeDays As Integer = 31
     Private WithEvents mServiceHost As ServiceModel.ServiceHost
     Private mBadClients As New List(Of ClientConnectionInfo)
     Private mLogEvents As New List(Of HardwareServerLogEntry)
@@ -296,11 +296,11 @@ Partial Public NotInheritable Class HardwareServer
             Dim rc As HardwareReturnCodeEnum = InternalSetHardwareLine(ServiceDeviceNumber, LineNumber, newState, Duration, CInt(ClientHandle))
             If rc = HardwareReturnCodeEnum.OK Then
                 Dim thisDev As DeviceBase = (From dev As DeviceBase In mConfig.Devices
-                                             Where dev.DeviceIndex = ServiceDeviceNumber
+                                             Where dev.DeviceReference = ServiceDeviceNumber
                                              ).FirstOrDefault
                 If thisDev IsNot Nothing Then
                     Dim thisLine As Line = (From theline As Line In thisDev.Lines
-                                            Where theline.DeviceLineIndex = LineNumber).FirstOrDefault
+                                            Where theline.LineIndex = LineNumber).FirstOrDefault
                     If thisLine IsNot Nothing Then
                         AddClientLogEntry(ThisClient, $"Changed Line '{thisLine.Description}' on device '{thisDev.Description}' to {newState}", HardwareServerLogEntry.StatusEnum.OK)
                     End If

@@ -24,10 +24,6 @@ Imports GaldeLio.Common5.TimeoutException
 Partial Public NotInheritable Class HardwareServer
     Implements IHardwareServer, IDisposable
 
-
-    'Create metrics watcher variable
-    Public Property MetricsWatcher As ObjectWatcher
-
     ''' <summary>
     ''' Sets, clears or pulses one line on an enabled device. Devices are found by
     ''' ServiceDeviceNumber and lines by LineIndex, and OK is returned whether or not the state
@@ -46,7 +42,7 @@ Partial Public NotInheritable Class HardwareServer
         Dim clearCount As Double = Nothing
     
         ___BRDebug.EnterMethod()
-        lDevice = mConfig.Devices.Where(Function(x) x.ServiceDeviceNumber = ServiceDeviceNumber).FirstOrDefault
+        lDevice = mConfig.Devices.Where(Function(x) x.DeviceReference = ServiceDeviceNumber).FirstOrDefault
     
         If lDevice Is Nothing Then
             ___BRDebug.ExitMethod("Device does not exist or is not configured")
@@ -185,7 +181,7 @@ Partial Public NotInheritable Class HardwareServer
     Private Function SubscribeInternal(ClientHandle As UInteger, ServiceDeviceNumber As Integer, LineNumber As Integer, ByRef currentLineState As Boolean) As HardwareReturnCodeEnum
         ___BRDebug.EnterMethod()
         Try
-            Dim lDevice = mConfig.Devices.Where(Function(x) x.ServiceDeviceNumber = ServiceDeviceNumber).FirstOrDefault
+            Dim lDevice = mConfig.Devices.Where(Function(x) x.DeviceReference = ServiceDeviceNumber).FirstOrDefault
             If lDevice Is Nothing Then
                 ___BRDebug.ExitMethod(HardwareReturnCodeEnum.DeviceNotAvailable.ToString)
                 Return HardwareReturnCodeEnum.DeviceNotAvailable
@@ -229,7 +225,7 @@ Partial Public NotInheritable Class HardwareServer
             End If
             Dim currentLine As Line
             Dim currentDevice As DeviceBase
-            currentDevice = mConfig.Devices.Where(Function(x) x.ServiceDeviceNumber = ServiceDeviceNumber).FirstOrDefault
+            currentDevice = mConfig.Devices.Where(Function(x) x.DeviceReference = ServiceDeviceNumber).FirstOrDefault
             If currentDevice IsNot Nothing Then
                 currentLine = currentDevice.Lines.Where(Function(x) x.LineIndex = LineNumber).FirstOrDefault
                 If currentLine IsNot Nothing Then
@@ -278,7 +274,7 @@ Partial Public NotInheritable Class HardwareServer
             End If
 
             Dim lDevice As DeviceBase
-            lDevice = mConfig.Devices.Where(Function(x) x.ServiceDeviceNumber = ServiceDeviceNumber).FirstOrDefault
+            lDevice = mConfig.Devices.Where(Function(x) x.DeviceReference = ServiceDeviceNumber).FirstOrDefault
             If lDevice Is Nothing Then
                 ___BRDebug.ExitMethod(HardwareReturnCodeEnum.DeviceNotAvailable.ToString)
                 Return HardwareReturnCodeEnum.DeviceNotAvailable

@@ -49,8 +49,8 @@ Partial Public NotInheritable Class HardwareServer
                 ' always the device that raised the event and dest2 is the device being
                 ' driven.
                 If (patch.Direction = PatchBayLink.DirectionEnum.TwoWay) AndAlso (patch.Device2Reference = ev.ServiceDeviceIndex) AndAlso (patch.Line2Reference = ev.DeviceLineIndex) Then
-                    dest1 = mConfig.Devices.Where(Function(d As DeviceBase) d.MasterIndex = patch.Device2Reference).FirstOrDefault
-                    dest2 = mConfig.Devices.Where(Function(d As DeviceBase) d.MasterIndex = patch.Device1Reference).FirstOrDefault
+                    dest1 = mConfig.Devices.Where(Function(d As DeviceBase) d.DeviceReference = patch.Device2Reference).FirstOrDefault
+                    dest2 = mConfig.Devices.Where(Function(d As DeviceBase) d.DeviceReference = patch.Device1Reference).FirstOrDefault
                     dest1LineId = patch.Line2Reference
                     dest2LineId = patch.Line1Reference
                     PatchFound = True
@@ -59,28 +59,28 @@ Partial Public NotInheritable Class HardwareServer
                 ' The PatchFound check keeps a TwoWay match from being overwritten. A OneWay
                 ' link only ever drives from side 1 to side 2.
                 If (PatchFound = False) AndAlso (patch.Device1Reference = ev.ServiceDeviceIndex) AndAlso (patch.Line1Reference = ev.DeviceLineIndex) Then
-                    dest1 = mConfig.Devices.Where(Function(d As DeviceBase) d.MasterIndex = patch.Device1Reference).FirstOrDefault
-                    dest2 = mConfig.Devices.Where(Function(d As DeviceBase) d.MasterIndex = patch.Device2Reference).FirstOrDefault
+                    dest1 = mConfig.Devices.Where(Function(d As DeviceBase) d.DeviceReference = patch.Device1Reference).FirstOrDefault
+                    dest2 = mConfig.Devices.Where(Function(d As DeviceBase) d.DeviceReference = patch.Device2Reference).FirstOrDefault
                     dest1LineId = patch.Line1Reference
                     dest2LineId = patch.Line2Reference
                     PatchFound = True
                 End If
 
                 If PatchFound AndAlso (dest1 IsNot Nothing) AndAlso (dest2 IsNot Nothing) Then
-                    Dim eventLine As Line = dest1.Lines.Where(Function(l As Line) l.MasterIndex = dest1LineId).FirstOrDefault
-                    Dim patchedLine As Line = dest2.Lines.Where(Function(l As Line) l.MasterIndex = dest2LineId).FirstOrDefault
+                    Dim eventLine As Line = dest1.Lines.Where(Function(l As Line) l.LineIndex = dest1LineId).FirstOrDefault
+                    Dim patchedLine As Line = dest2.Lines.Where(Function(l As Line) l.LineIndex = dest2LineId).FirstOrDefault
 
                     If (eventLine IsNot Nothing) AndAlso (patchedLine IsNot Nothing) Then
                         ' If destination line is activated by another line the first check that the line is active
                         If patch.ActivationType = PatchBayLink.ActivationTypeEnum.Constrained Then
-                            Dim sourceCheckDevice As DeviceBase = mConfig.Devices.Where(Function(d As DeviceBase) d.MasterIndex = patch.ActivationReference).FirstOrDefault
+                            Dim sourceCheckDevice As DeviceBase = mConfig.Devices.Where(Function(d As DeviceBase) d.DeviceReference = patch.ActivationDeviceIndex).FirstOrDefault
                             If sourceCheckDevice Is Nothing Then
                                 ' Continue For moves on to the next event for the same link,
                                 ' not to the next link.
                                 Continue For
                             End If
 
-                            Dim sourceCheckLine As Line = sourceCheckDevice.Lines.Where(Function(l As Line) l.MasterIndex = patch.ActivationLine).FirstOrDefault
+                            Dim sourceCheckLine As Line = sourceCheckDevice.Lines.Where(Function(l As Line) l.LineIndex = patch.ActivationLineNumber).FirstOrDefault
                             If (sourceCheckLine Is Nothing) OrElse (sourceCheckLine.State <> HardwareLineStateEnum.Set) Then
                                 Continue For ' Constraint not satisfied
                             End If
@@ -204,12 +204,12 @@ Partial Public NotInheritable Class HardwareServer
                 For index As Integer = 0 To mClients.Count - 1
                     Dim filteredEvents As List(Of HardwareEvent)
 
-                    ' Monitoring clients get every event. Other clients only get events whose
-                    ' IsSourcedFromLocalClient is set.
+                    ' Monitoring clients get every event. Other clients only get events for the
+                    ' lines they subscribed to.
                     If mClients(index).SubscribesToMonitoring Then
                         filteredEvents = newEvents
                     Else
-                        filteredEvents = newEvents.Where(Function(ev) ev.IsSourcedFromLocalClient).ToList
+                        filteredEvents = newEvents.Where(Function(ev) mClients(index).SubscribesToLine(ev.ServiceDeviceIndex, ev.DeviceLineIndex)).ToList
 
                     End If
 

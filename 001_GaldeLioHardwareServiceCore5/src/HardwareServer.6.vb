@@ -140,7 +140,7 @@ Partial Public NotInheritable Class HardwareServer
             ' the winmm index.
             ref = 100
 
-            Dim NumDevs As Integer = CInt(NativeMethods.joyGetNumDevs())
+            Dim NumDevs As Integer = CInt(modJoystick.NativeMethods.joyGetNumDevs())
             Dim JoyCaps As New JOYCAPSW
             Dim JoyCapsSize As Integer = Marshal.SizeOf(JoyCaps)
 
@@ -148,7 +148,7 @@ Partial Public NotInheritable Class HardwareServer
 
                 ' A single JoyCaps structure is reused for every index. A controller counts as
                 ' present only when wCaps is non-zero.
-                NativeMethods.joyGetDevCapsW(loop1, JoyCaps, CType(JoyCapsSize, UInteger))
+                modJoystick.NativeMethods.joyGetDevCapsW(loop1, JoyCaps, CType(JoyCapsSize, UInteger))
 
                 If JoyCaps.wCaps > 0 Then
                     Dim newJoy As New JoystickDevice With
@@ -494,7 +494,7 @@ Partial Public NotInheritable Class HardwareServer
 
             'Get a reference to the device and check it is available
             Dim Device As DeviceBase = (From d As DeviceBase In mConfig.Devices
-                                        Where d IsNot Nothing AndAlso d.DeviceIndex = DeviceIndex).FirstOrDefault
+                                        Where d IsNot Nothing AndAlso d.DeviceReference = DeviceIndex).FirstOrDefault
             If Device Is Nothing Then
                 Dim s As String = "Device " & DeviceIndex & " is not available"
                 ___BRDebug.ExitMethod(s)
@@ -573,7 +573,7 @@ Partial Public NotInheritable Class HardwareServer
 
             'Get a reference to the device and check it is available
             Dim device As DeviceBase = (From d As DeviceBase In mConfig.Devices
-                                        Where d IsNot Nothing AndAlso d.DeviceIndex = DeviceIndex).FirstOrDefault
+                                        Where d IsNot Nothing AndAlso d.DeviceReference = DeviceIndex).FirstOrDefault
             If device Is Nothing Then
                 Dim s As String = "Device " & DeviceIndex & " is not available"
                 ___BRDebug.ExitMethod(s)
@@ -662,7 +662,7 @@ Partial Public NotInheritable Class HardwareServer
             If RegisteredClient Is Nothing Then
 
                 Dim CurrentDevice As DeviceBase = (From d As DeviceBase In mConfig.Devices
-                                                   Where d IsNot Nothing AndAlso d.DeviceIndex = ServiceDeviceIndex).FirstOrDefault
+                                                   Where d IsNot Nothing AndAlso d.DeviceReference = ServiceDeviceIndex).FirstOrDefault
                 If CurrentDevice IsNot Nothing Then
 
                     'Get a reference to the specific device line
@@ -728,7 +728,7 @@ Partial Public NotInheritable Class HardwareServer
 
             'Get a reference to the device and check it is available
             Dim Device As DeviceBase = (From d As DeviceBase In mConfig.Devices
-                                        Where d IsNot Nothing AndAlso d.DeviceIndex = ServiceDeviceIndex).FirstOrDefault
+                                        Where d IsNot Nothing AndAlso d.DeviceReference = ServiceDeviceIndex).FirstOrDefault
             If Device Is Nothing Then
                 Dim s As String = "Device " & ServiceDeviceIndex & " is not available"
                 ___BRDebug.ExitMethod(s)

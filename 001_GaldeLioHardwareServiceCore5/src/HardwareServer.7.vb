@@ -31,14 +31,14 @@ Partial Public NotInheritable Class HardwareServer
             'Create a new event list for this function
             Dim currentEvents As New List(Of HardwareEvent)
             'Get device
-            Dim currentDev As DeviceBase = mConfig.Devices.Where(Function(dev) dev.DeviceIndex = ServiceDeviceIndex).FirstOrDefault
+            Dim currentDev As DeviceBase = mConfig.Devices.Where(Function(dev) dev.DeviceReference = ServiceDeviceIndex).FirstOrDefault
             If currentDev Is Nothing Then
                 ExitMethod("Device " & ServiceDeviceIndex & " is not available")
                 GetLineIsOn = False
                 Exit Function
             End If
             'Get line(s)
-            Dim foundLine As Line = currentDev.Lines.Where(Function(l) l.Index = LineIndex).FirstOrDefault
+            Dim foundLine As Line = currentDev.Lines.Where(Function(l) l.LineIndex = LineIndex).FirstOrDefault
             If foundLine Is Nothing Then
                 ExitMethod("Line " & LineIndex & " is not available")
                 GetLineIsOn = False
@@ -259,7 +259,7 @@ Partial Public NotInheritable Class HardwareServer
             End If
             Dim clientEndpoint As New Net.IPEndPoint(clientIP, cliContext.Port)
             'Get client address and verify that it is the local machine
-            If Not Net.IPAddress.IsLoopback(clientEndpoint.Address) Then
+            If Not Net.IPAddress.IsLoopback(clientEndpoint.Address) AndAlso Not Net.Dns.GetHostEntry(My.Computer.Name).AddressList.Contains(clientEndpoint.Address) Then
                 ExitMethod("Client address is not local, exiting")
                 Return HardwareReturnCodeEnum.PermissionDenied
             End If

@@ -13,7 +13,7 @@ Partial Public NotInheritable Class HardwareServer
     Implements IDisposable
     Private Const IMAGE_PLUS_BASE64 As String = "data:image/bmp;base64,Qk0yAQAAAAAAADYAAAAoAAAACQAAAAkAAAABABgAAAAAAAAAAADEDgAAxA4AAAAAAAAAAAAAvLu6kZGRkZGRkZGRkZGRkZGRkZGRkZGRvLu6/5GRkePj4+Pj4+Pj4+Pj4+Pj4+Pj4+Pj45GRkf+RkZHj4+Pj4+Pj4+NyQinj4+Pj4+Pj4+ORkZH/kZGR7O3t7O3t7O3tckIp7O3t7O3t7O3tkZGR/5GRkfv7+qdjS6djS6djS6djS6djS/v7+pGRkf+RkZH7+/r7+/r7+/pyQin7+/r7+/r7+/qRkZH/kZGR/Pz8/Pz8/Pz8ckIp/Pz8/Pz8/Pz8kZGR/5GRkfz8/Pz8/Pz8/Pz8/Pz8/Pz8/Pz8/JGRkf+8u7qRkZGRkZGRkZGRkZGRkZGRkZGRkZG8u7r/"
     Private Const IMAGE_MINUS_BASE64 As String = "data:image/bmp;base64,Qk0yAQAAAAAAADYAAAAoAAAACQAAAAkAAAABABgAAAAAAAAAAADEDgAAxA4AAAAAAAAAAAAAvLu6kZGRkZGRkZGRkZGRkZGRkZGRkZGRvLu6/5GRkePj4+Pj4+Pj4+Pj4+Pj4+Pj4+Pj45GRkf+RkZHj4+Pj4+Pj4+Pj4+Pj4+Pj4+Pj4+ORkZH/kZGR7O3t7O3t7O3t7O3t7O3t7O3t7O3tkZGR/5GRkezt7adjS6djS6djS6djS6djS+zt7ZGRkf+RkZH7+/r7+/r7+/r7+/r7+/r7+/r7+/qRkZH/kZGR+/v6+/v6+/v6+/v6+/v6+/v6+/v6kZGR/5GRkfv7+vv7+vv7+vv7+vv7+vv7+vv7+pGRkf+8u7qRkZGRkZGRkZGRkZGRkZGRkZGRkZG8u7r/"
-    Private Const AdminPassword As String = "<admin password>"
+    Private Const AdminPassword As String = "{8E78D5F0-B4F3-4744-9F2F-65007F36E7A6}"
     ''' <summary>
     ''' Defines how many minutes we leave a client registered without it calling or getting a call for
     ''' </summary>
@@ -77,7 +77,7 @@ Partial Public NotInheritable Class HardwareServer
         Call EnterMethod2(enterExitDebugMode, "", "RegisterHttp", "D:\Developer\Repos\Hardware5\HardwareServiceCore5\HardwareServerHttp.vb", 19)
 
         ' CompareMethod.Text makes the key comparison case-insensitive.
-        If StrComp(RegistrationKey, "<registration key>", CompareMethod.Text) <> 0 Then
+        If StrComp(RegistrationKey, "{ECECA602-9DAB-46F8-8E46-62B24AF38E18}", CompareMethod.Text) <> 0 Then
             result.Result = HardwareReturnCodeEnum.InvalidRegistrationKey
             Call ExitMethod(result.Result.ToString)
             Return result
@@ -232,14 +232,14 @@ Partial Public NotInheritable Class HardwareServer
         If (From s As Tuple(Of Integer, Integer) In client.Subscriptions Where s.Item1 = deviceReference).FirstOrDefault() Is Nothing Then
             Return HardwareReturnCodeEnum.NotSubscribed
         End If
-        Dim device = (From d As DeviceBase In mConfig.Devices Where d.ServerReference = deviceReference).FirstOrDefault
+        Dim device = (From d As DeviceBase In mConfig.Devices Where d.DeviceReference = deviceReference).FirstOrDefault
         If device Is Nothing Then
             Return HardwareReturnCodeEnum.DeviceNotAvailable
         End If
         If device.Availability <> AvailabilityEnum.Enabled Then
             Return HardwareReturnCodeEnum.DeviceNotAvailable
         End If
-        Dim line = (From l As Line In device.Lines Where l.ServerReference = lineIndex).FirstOrDefault
+        Dim line = (From l As Line In device.Lines Where l.LineIndex = lineIndex).FirstOrDefault
         If line Is Nothing Then
             Return HardwareReturnCodeEnum.LineNotAvailable
         End If
@@ -267,7 +267,7 @@ Partial Public NotInheritable Class HardwareServer
         ' 1. Check device exists and is available
         ' 2. Check client is registered
         ' 3. Check client is not already subscribed
-        Dim device = (From d As DeviceBase In mConfig.Devices Where d.ServerReference = deviceReference).FirstOrDefault
+        Dim device = (From d As DeviceBase In mConfig.Devices Where d.DeviceReference = deviceReference).FirstOrDefault
         If device Is Nothing Then
             Return HardwareReturnCodeEnum.DeviceNotAvailable
         End If
@@ -323,11 +323,11 @@ Partial Public NotInheritable Class HardwareServer
         End If
         ' Availability is not checked here, so lines on a device that is not enabled can still be
         ' read.
-        Dim device = (From d As DeviceBase In mConfig.Devices Where d.ServerReference = deviceReference).FirstOrDefault
+        Dim device = (From d As DeviceBase In mConfig.Devices Where d.DeviceReference = deviceReference).FirstOrDefault
         If device Is Nothing Then
             Return HardwareLineStateEnum.Invalid
         End If
-        Dim line = (From l As Line In device.Lines Where l.ServerReference = lineIndex).FirstOrDefault
+        Dim line = (From l As Line In device.Lines Where l.LineIndex = lineIndex).FirstOrDefault
         If line Is Nothing Then
             Return HardwareLineStateEnum.Invalid
         End If

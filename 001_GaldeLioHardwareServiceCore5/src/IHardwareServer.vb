@@ -64,6 +64,7 @@ Public Interface IHardwareServer
     ''' <param name="LineNumber">Index of line to be subscribed to</param>
     ''' <param name="outLineState">On an OK subscription the current state of that line will be returned.</param>
     ''' <returns>HardwareReturnCodeEnum - Result of method call</returns>
+    <OperationContract()>
     Function SubscribeWithStateReturn(ByVal ClientHandle As UInteger, ByVal ServiceDeviceNumber As Integer, ByVal LineNumber As Integer,
                   ByRef outLineState As Boolean) As HardwareReturnCodeEnum
 

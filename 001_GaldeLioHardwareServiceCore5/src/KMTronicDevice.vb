@@ -17,8 +17,11 @@ Imports GaldeLio.Common.Logging
   ''' Members are saved by their numeric value, so their order must stay fixed.
   ''' </summary>
   Public Enum DeviceTypeEnum
-    USB
-    LAN
+    USB = 0
+    Console = 0
+    LAN = 1
+    UDP = 1
+    Network = 1
   End Enum
 
   <DataMember> Public Property KMTronicDeviceType As DeviceTypeEnum = DeviceTypeEnum.USB

@@ -15,11 +15,13 @@ Public Class PatchBayLink
         ''' Indicates that the link is OK.
         ''' </summary>
         OK = 0
+        Ready = 0
 
         ''' <summary>
         ''' Indicates that the link is invalid. In this case, the link should not operate, and the status of the lines should be left unchanged.
         ''' </summary>
         Invalid = 1
+        Disabled = 1
 
     End Enum
 
@@ -43,11 +45,13 @@ Public Class PatchBayLink
         ''' (One way line operated from a pulse signal. This feature is not yet implemented)
         ''' </summary>
         OneWayPulse = 3
+        CrossPointOneWay = 3
 
         ''' <summary>
         ''' (One way line operated from a toggle signal. This feature is not yet implemented)
         ''' </summary>
         OneWayToggle = 4
+        CrossPointToggle = 4
 
     End Enum
 

@@ -307,7 +307,7 @@ Partial Public Class frmConfiguration
         Dim rsOpt As OptionalReliableSession = New OptionalReliableSession(rs)
         rsOpt.Enabled = True
         rsOpt.InactivityTimeout = TimeSpan.MaxValue
-        binding.ReliableSession = rsOpt
+        Hardware.SetReliableSession(binding, rsOpt)
 
         Dim uriStr As String = "net.tcp://" & My.Computer.Name & ":" & mServicePort & "/GaldeLio.HardwareService5"
         Dim uri = New Uri(uriStr)

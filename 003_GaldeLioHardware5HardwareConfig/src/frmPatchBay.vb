@@ -106,7 +106,7 @@ Public Class frmPatchBay
         Dim rsOptional As New OptionalReliableSession(rs)
         rsOptional.Enabled = True
         rsOptional.InactivityTimeout = TimeSpan.MaxValue
-        tcp.ReliableSession = rsOptional
+        Hardware.SetReliableSession(tcp, rsOptional)
         Dim addr As New EndpointAddress(New Uri("net.tcp://" & My.Computer.Name & ":" & CStr(mServicePort) & "/GaldeLio.HardwareService5"))
 
         ' The form itself is the callback instance, which is why it implements IHardwareCallback.
