@@ -4,7 +4,7 @@
 set -u
 cd "$(dirname "$0")"
 export MONO_IOMAP=all WINDIR='C:\Windows'
-if ! dotnet build GaldeLioHardware.sln -nologo -v q; then
+if ! dotnet build GaldeLioHardware.sln -nologo -v q -clp:ErrorsOnly; then
   echo "0 passed, 1 failed (the build failed)"
   exit 1
 fi

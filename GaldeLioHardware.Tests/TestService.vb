@@ -17,6 +17,7 @@ Public NotInheritable Class TestService
     Public ReadOnly Property ProfileName As String = "Tests" & Guid.NewGuid.ToString("N").Substring(0, 8)
     Public ReadOnly Property Server As HardwareServer
     Private ReadOnly _connections As New List(Of Connection)
+    Private ReadOnly _factories As New List(Of ServiceModel.ChannelFactory)
 
     ''' <summary>
     ''' Starts the service; devicesXml, when given, is the devices element of the configuration.
@@ -55,6 +56,17 @@ Public NotInheritable Class TestService
     End Function
 
     ''' <summary>
+    ''' A raw channel to the service, as the configuration app opens one.
+    ''' </summary>
+    Public Function OpenChannel(Optional callback As IHardwareCallback = Nothing) As IHardwareServer
+        Dim binding As New ServiceModel.NetTcpBinding(ServiceModel.SecurityMode.None) With {.MaxReceivedMessageSize = 512000}
+        Dim address As New ServiceModel.EndpointAddress($"net.tcp://{My.Computer.Name}:{Hardware.DefaultPort}/GaldeLio.HardwareService5")
+        Dim factory As New ServiceModel.DuplexChannelFactory(Of IHardwareServer)(If(callback, New Connection("raw")), binding, address)
+        _factories.Add(factory)
+        Return factory.CreateChannel()
+    End Function
+
+    ''' <summary>
     ''' Waits until the condition holds, for at most five seconds.
     ''' </summary>
     Public Shared Function WaitFor(condition As Func(Of Boolean), Optional seconds As Double = 5) As Boolean
@@ -69,6 +81,9 @@ Public NotInheritable Class TestService
     Public Sub Dispose() Implements IDisposable.Dispose
         For Each client In _connections
             client.Disconnect()
+        Next
+        For Each factory In _factories
+            factory.Abort()
         Next
         Server.StopServer()
         Directory.Delete(Hardware.ProfilePath(ProfileName).Replace("\", "/"), True)
