@@ -34,8 +34,13 @@ Friend Module Peers
         Public ReadOnly Received As New ConcurrentQueue(Of String)
         Private ReadOnly _client As UdpClient
 
+        ''' <summary>
+        ''' Holds the port alone (Mono's UdpClient would otherwise share it).
+        ''' </summary>
         Public Sub New(port As Integer, Optional reply As Func(Of String, String) = Nothing)
-            _client = New UdpClient(New IPEndPoint(IPAddress.Loopback, port))
+            _client = New UdpClient(AddressFamily.InterNetwork)
+            _client.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, False)
+            _client.Client.Bind(New IPEndPoint(IPAddress.Loopback, port))
             Dim worker As New Threading.Thread(
                 Sub()
                     Try

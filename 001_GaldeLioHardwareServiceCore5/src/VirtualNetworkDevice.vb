@@ -92,6 +92,7 @@ Public Class VirtualNetworkDevice
     Private _connection As TcpClient
     Private _serialPort As SerialPort
     Private _outbox As BlockingCollection(Of String)
+    Private _sentStates As Dictionary(Of Integer, Boolean)
 
     Public Sub New()
         Description = "Virtual Network Device"
@@ -123,6 +124,7 @@ Public Class VirtualNetworkDevice
         If LineCommands Is Nothing Then LineCommands = New List(Of VNDLineCommand)
         _clients = New List(Of Socket)
         _outbox = New BlockingCollection(Of String)
+        _sentStates = New Dictionary(Of Integer, Boolean)
         _running = True
         Try
             If UseComPort Then
@@ -300,7 +302,8 @@ Public Class VirtualNetworkDevice
 
     ''' <summary>
     ''' The on or off text of a line, or "" when the line has none or its time setting rules it
-    ''' out now.
+    ''' out now. A line's own text may hold %-escapes, as the configuration app inserts them; a
+    ''' "+" in it stays a "+".
     ''' </summary>
     Private Function CommandText(theLine As Line, isOn As Boolean) As String
         If StringMatchMode = StringMatchEnum.Normal Then
@@ -308,7 +311,7 @@ Public Class VirtualNetworkDevice
         End If
         Dim lineCommand As VNDLineCommand = LineCommands?.FirstOrDefault(Function(c) c.LineNumber = theLine.LineIndex)
         If lineCommand Is Nothing OrElse Not lineCommand.IsActive(Now) Then Return ""
-        Return Decode(If(isOn, lineCommand.OnCommand, lineCommand.OffCommand))
+        Return Uri.UnescapeDataString(If(If(isOn, lineCommand.OnCommand, lineCommand.OffCommand), ""))
     End Function
 
     Private Sub Send(text As String)
@@ -384,7 +387,8 @@ Public Class VirtualNetworkDevice
     End Sub
 
     ''' <summary>
-    ''' Works out each output line's state and sends its on or off text when it changes.
+    ''' Works out each output line's state and sends its on or off text when it differs from what
+    ''' was last sent for the line (off until something is sent).
     ''' </summary>
     Public Overrides Sub WriteOutputs()
         For Each theLine In Lines.Where(Function(l) l.LineType = HardwareLineTypeEnum.Output AndAlso l.State <> HardwareLineStateEnum.Invalid)
@@ -401,9 +405,13 @@ Public Class VirtualNetworkDevice
                 Case Else
                     nowIsOn = False
             End Select
-            Dim wasOn As Boolean = theLine.IsOn
             ChangeLineState(theLine, nowIsOn, newState)
-            If theLine.IsOn <> wasOn Then Send(CommandText(theLine, theLine.IsOn))
+            Dim sentOn As Boolean
+            _sentStates.TryGetValue(theLine.LineIndex, sentOn)
+            If nowIsOn <> sentOn Then
+                _sentStates(theLine.LineIndex) = nowIsOn
+                Send(CommandText(theLine, nowIsOn))
+            End If
         Next
     End Sub
 
