@@ -114,6 +114,54 @@ Friend Module Peers
     End Class
 
     ''' <summary>
+    ''' Forwards connections made to a loopback port on to the service from the loopback address,
+    ''' so that the service sees a caller whose address is not one of this machine's names.
+    ''' </summary>
+    Public NotInheritable Class LoopbackRelay
+        Implements IDisposable
+        Private ReadOnly _listener As New TcpListener(IPAddress.Loopback, 0)
+
+        Public Sub New()
+            _listener.Start()
+            Dim target As IPAddress = Dns.GetHostEntry(My.Computer.Name).AddressList(0)
+            Dim worker As New Threading.Thread(
+                Sub()
+                    Try
+                        While True
+                            Dim inbound As TcpClient = _listener.AcceptTcpClient()
+                            Dim outbound As New TcpClient(New IPEndPoint(IPAddress.Loopback, 0))
+                            outbound.Connect(target, Hardware.DefaultPort)
+                            Pump(inbound.GetStream, outbound.GetStream)
+                            Pump(outbound.GetStream, inbound.GetStream)
+                        End While
+                    Catch ex As Exception
+                    End Try
+                End Sub) With {.IsBackground = True}
+            worker.Start()
+        End Sub
+
+        Public ReadOnly Property Port As Integer
+            Get
+                Return CType(_listener.LocalEndpoint, IPEndPoint).Port
+            End Get
+        End Property
+
+        Private Shared Sub Pump(source As IO.Stream, destination As IO.Stream)
+            Dim worker As New Threading.Thread(Sub()
+                                                   Try
+                                                       source.CopyTo(destination)
+                                                   Catch ex As Exception
+                                                   End Try
+                                               End Sub) With {.IsBackground = True}
+            worker.Start()
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            _listener.Stop()
+        End Sub
+    End Class
+
+    ''' <summary>
     ''' Collects the events a connection receives.
     ''' </summary>
     Public NotInheritable Class EventLog

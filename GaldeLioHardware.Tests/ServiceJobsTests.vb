@@ -24,6 +24,9 @@ Public Class ServiceJobsTests
             Assert.Equal(2, clients().Count)
             Assert.Equal({"first", "second"}, clients().Select(Function(c) c.TheirConnectionReference).OrderBy(Function(r) r))
 
+            Dim handle As UInteger
+            Assert.Equal(HardwareReturnCodeEnum.InvalidRegistrationKey, service.OpenChannel().Register("wrong", "fourth", handle, ""))
+
             Dim third As Connection = service.Connect("third")
             Assert.Equal(HardwareReturnCodeEnum.OK, third.Disconnect())
             Assert.DoesNotContain(clients(), Function(c) c.TheirConnectionReference = "third")
@@ -148,6 +151,11 @@ Public Class ServiceJobsTests
             Dim vnd As VirtualNetworkDevice = config.Devices.OfType(Of VirtualNetworkDevice).Single
             vnd.Description = "Renamed"
             vnd.OnExpression = "GO {0}"
+            Using relay As New LoopbackRelay
+                Dim remote As IHardwareServer = service.OpenChannel(New Uri($"net.tcp://127.0.0.1:{relay.Port}/GaldeLio.HardwareService5"))
+                Assert.Equal(HardwareReturnCodeEnum.PermissionDenied, remote.SetHardwareConfig(config))
+                Assert.DoesNotContain("Renamed", IO.File.ReadAllText(service.ConfigFile))
+            End Using
             Assert.Equal(HardwareReturnCodeEnum.OK, service.OpenChannel().SetHardwareConfig(config))
 
             Assert.Contains("Renamed", IO.File.ReadAllText(service.ConfigFile))

@@ -15,7 +15,7 @@ Public NotInheritable Class TestService
     Public Const AdminPassword As String = "{8E78D5F0-B4F3-4744-9F2F-65007F36E7A6}"
 
     Public ReadOnly Property ProfileName As String = "Tests" & Guid.NewGuid.ToString("N").Substring(0, 8)
-    Public ReadOnly Property Server As HardwareServer
+    Public Property Server As HardwareServer
     Private ReadOnly _connections As New List(Of Connection)
     Private ReadOnly _factories As New List(Of ServiceModel.ChannelFactory)
 
@@ -33,6 +33,15 @@ Public NotInheritable Class TestService
                                      </galdeLio.HardwareService5>
             File.WriteAllText(ConfigFile, config.ToString)
         End If
+        Server = New HardwareServer
+        Assert.True(Server.StartServer(ProfileName))
+    End Sub
+
+    ''' <summary>
+    ''' Stops the service and starts a new one on the same profile.
+    ''' </summary>
+    Public Sub Restart()
+        Server.StopServer()
         Server = New HardwareServer
         Assert.True(Server.StartServer(ProfileName))
     End Sub
@@ -58,12 +67,12 @@ Public NotInheritable Class TestService
     ''' <summary>
     ''' A raw channel to the service, as the configuration app opens one.
     ''' </summary>
-    Public Function OpenChannel(Optional callback As IHardwareCallback = Nothing) As IHardwareServer
+    Public Function OpenChannel(Optional via As Uri = Nothing) As IHardwareServer
         Dim binding As New ServiceModel.NetTcpBinding(ServiceModel.SecurityMode.None) With {.MaxReceivedMessageSize = 512000}
         Dim address As New ServiceModel.EndpointAddress($"net.tcp://{My.Computer.Name}:{Hardware.DefaultPort}/GaldeLio.HardwareService5")
-        Dim factory As New ServiceModel.DuplexChannelFactory(Of IHardwareServer)(If(callback, New Connection("raw")), binding, address)
+        Dim factory As New ServiceModel.DuplexChannelFactory(Of IHardwareServer)(New Connection("raw"), binding, address)
         _factories.Add(factory)
-        Return factory.CreateChannel()
+        Return factory.CreateChannel(address, If(via, address.Uri))
     End Function
 
     ''' <summary>

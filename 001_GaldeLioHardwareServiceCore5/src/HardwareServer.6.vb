@@ -355,7 +355,7 @@ Partial Public NotInheritable Class HardwareServer
             If Not IPAddress.TryParse(clientEndpoint.Address, clientAddress) Then
 
                 ___BRDebug.ExitMethod($"Could not parse client address of '{clientEndpoint.Address}'")
-                Return Nothing
+                Return HardwareReturnCodeEnum.InternalError
 
             End If
             Dim ClientIPEndPoint As New IPEndPoint(clientAddress, clientEndpoint.Port)
@@ -371,7 +371,7 @@ Partial Public NotInheritable Class HardwareServer
             Next
             If Not LocalClient Then
                 ___BRDebug.ExitMethod("Client address is not local, exiting")
-                Return Nothing
+                Return HardwareReturnCodeEnum.PermissionDenied
             End If
         End If
 
@@ -381,7 +381,7 @@ Partial Public NotInheritable Class HardwareServer
             IO.Directory.CreateDirectory(ConfigFile)
         Catch ex As Exception
             ___BRDebug.ExitMethod("Create directory failed : " & ex.Message)
-            Return Nothing
+            Return HardwareReturnCodeEnum.FAIL_GENERAL
         End Try
         ConfigFile &= "HardwareService5.xml"
         WriteConfiguration(mProfileName, newConfig, ConfigFile)

@@ -304,7 +304,7 @@ Partial Public NotInheritable Class HardwareServer
                 Dim clientIP As Net.IPAddress = Nothing
                 If Not Net.IPAddress.TryParse(cliContext.Address, clientIP) Then
                     ExitMethod($"Could not parse client address of '{cliContext.Address}'")
-                    Return Nothing
+                    Return HardwareReturnCodeEnum.InternalError
                 End If
                 Dim clientEndpoint As New Net.IPEndPoint(clientIP, cliContext.Port)
                 'Get client address and verify that it is the local machine

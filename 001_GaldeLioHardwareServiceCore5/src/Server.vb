@@ -143,9 +143,11 @@ Public NotInheritable Class ClientLineSubscription
     ''' <remarks></remarks>
     Public Property LocalName As String = ""
     ''' <summary>
-    ''' The server info pointing to the host service 
+    ''' The server info pointing to the host service. Not sent with a client's details, as the
+    ''' connection lives only in the client.
     ''' </summary>
     ''' <remarks></remarks>
+    <IgnoreDataMember>
     Public Property Parent As Connection
     ''' <summary>
     ''' A store for any last known error
