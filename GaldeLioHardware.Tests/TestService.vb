@@ -33,6 +33,7 @@ Public NotInheritable Class TestService
                                      </galdeLio.HardwareService5>
             File.WriteAllText(ConfigFile, config.ToString)
         End If
+        ResetSignalR()
         Server = New HardwareServer
         Assert.True(Server.StartServer(ProfileName))
     End Sub
@@ -42,8 +43,17 @@ Public NotInheritable Class TestService
     ''' </summary>
     Public Sub Restart()
         Server.StopServer()
+        ResetSignalR()
         Server = New HardwareServer
         Assert.True(Server.StartServer(ProfileName))
+    End Sub
+
+    ''' <summary>
+    ''' SignalR disposes its shared resolver when a listener stops; a service started later in
+    ''' the same process needs a fresh one.
+    ''' </summary>
+    Private Shared Sub ResetSignalR()
+        Microsoft.AspNet.SignalR.GlobalHost.DependencyResolver = New Microsoft.AspNet.SignalR.DefaultDependencyResolver()
     End Sub
 
     Public ReadOnly Property ConfigFile As String

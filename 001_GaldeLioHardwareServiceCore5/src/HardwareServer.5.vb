@@ -312,7 +312,6 @@ Partial Public NotInheritable Class HardwareServer
                 ' mbActive is already False so the ConnectionCheck thread can end. The wait
                 ' that follows has no timeout, so stopping blocks until that thread sets
                 ' mStoppedEvent.
-                ShutdownHttpListener()
 
                 ' An Event Handle is used to wait for the ConnectionCheck thread to end
                 mStoppedEvent?.WaitOne()
@@ -360,6 +359,9 @@ Partial Public NotInheritable Class HardwareServer
                 SyncLock _SrClientsLock
                     _SrClients.Clear()
                 End SyncLock
+
+                ' The HTTP listener stops only after web clients have been told.
+                ShutdownHttpListener()
 
                 message = "Closing service..."
                 ___BRDebug.Append(message, DebugMode.Normal, DebugIndent.None)
