@@ -11,6 +11,10 @@ End Enum
 
 Public Enum DebugMode
     Off = 0
+    ''' <summary>
+    ''' Errors are logged whenever logging is on.
+    ''' </summary>
+    [Error] = 1
     Normal = 5
     Maximum = 10
     ''' <summary>

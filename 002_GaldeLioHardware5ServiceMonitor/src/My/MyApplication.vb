@@ -36,6 +36,7 @@ Namespace My
             Metrics.SetUserId(My.Computer.Name)
 
             GetVersionText()
+            System.Threading.SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
             SetupUpdateHandlerAsync() ' start the updates system
 
             Append($"{My.Application.Info.Title} started.", DebugMode.Normal, DebugIndent.None)
@@ -163,7 +164,7 @@ Namespace My
                 Dim thisDispatcher = System.Windows.Threading.Dispatcher.CurrentDispatcher
                 ' ShutdownStyle is AfterMainFormCloses, so closing the main form ends the
                 ' application for the installer.
-                thisDispatcher.Invoke(Sub() My.Application.MainForm.Close())
+                thisDispatcher.Invoke(System.Windows.Threading.DispatcherPriority.Send, New Action(Sub() My.Application.MainForm.Close()))
             Catch ex As Exception
                 ' ignore
             End Try
