@@ -6,6 +6,10 @@ Friend Enum DebugIndent
 End Enum
 Public Enum DebugMode
     Off = 0
+    ''' <summary>
+    ''' Serious errors are logged whenever logging is on.
+    ''' </summary>
+    Serious = 1
     Normal = 5
     Maximum = 10
     AdHocDisable = 1000

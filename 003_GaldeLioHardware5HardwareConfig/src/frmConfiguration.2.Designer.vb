@@ -8,6 +8,7 @@ Partial Class frmConfiguration
     Friend WithEvents lblActiveLowDesc As System.Windows.Forms.Label
     Friend WithEvents tvwHardware As System.Windows.Forms.TreeView
     Friend WithEvents cmdRefresh As System.Windows.Forms.Button
+    Friend WithEvents cmdPatchBay As System.Windows.Forms.Button
     Friend WithEvents lblQuerying As System.Windows.Forms.Label
     Friend WithEvents tmrQueryHardware As System.Windows.Forms.Timer
     Friend WithEvents fraConfig As System.Windows.Forms.GroupBox

@@ -292,8 +292,9 @@ Partial Public Class frmConfiguration
         Dim binding As NetTcpBinding = New NetTcpBinding(SecurityMode.None, True)
 
         ' Every timeout is infinite, so a call to a service that stops responding waits without
-        ' limit on the calling thread, including QueryHardware3 on the UI thread.
-        binding.SendTimeout = TimeSpan.MaxValue
+        ' limit on the calling thread, including QueryHardware3 on the UI thread. The send
+        ' timeout is the longest a socket takes (Integer.MaxValue ms, about 24 days).
+        binding.SendTimeout = TimeSpan.FromMilliseconds(Integer.MaxValue)
         binding.ReceiveTimeout = TimeSpan.MaxValue
         binding.CloseTimeout = TimeSpan.MaxValue
         binding.OpenTimeout = TimeSpan.MaxValue
@@ -356,8 +357,8 @@ Partial Public Class frmConfiguration
             Return False ' ---> Exit Function
         End Try
 
-        ' A missing TCPPort element still returns True and leaves mServicePort unchanged.
-        Dim portNumNode = x.SelectSingleNode("GaldeLio.HardwareService5/TCPPort")
+        ' A missing tcpPort element still returns True and leaves mServicePort unchanged.
+        Dim portNumNode = x.SelectSingleNode("galdeLio.HardwareService5/tcpPort")
 
         If portNumNode IsNot Nothing Then
 
@@ -572,7 +573,7 @@ Partial Public Class frmConfiguration
 
         mClient = New Connection("HWConfig")
 
-        mClient.Server.Address = "localhost"
+        mClient.Server.Address = My.Computer.Name
         mClient.Server.Port = 12542
 
         mClient.Connect()

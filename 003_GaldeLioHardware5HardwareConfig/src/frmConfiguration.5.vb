@@ -11,12 +11,6 @@ Partial Public Class frmConfiguration
     Implements IHardwareCallback
     Implements IMessageFilter
 
-
-    ''' <summary>
-    ''' Set by the edit handlers; nothing in this file sets it back to False.
-    ''' </summary>
-    Public Property BeenEdited As Boolean
-
 #Region "Tree context menu clicks"
 
     Private Sub mnuRemoveDevice_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles mnuRemoveDevice.Click
@@ -233,7 +227,7 @@ Partial Public Class frmConfiguration
             Throw New Exception(String.Format("TCP Port {0} is already in use by the Hardware Service.", port))
         End If
 
-        Dim query = From d In mCurrentConfig.Devices Where d.Reference <> deviceReference
+        Dim query = From d In mCurrentConfig.Devices Where d.DeviceReference <> deviceReference
 
         ' Each other device is cast to VirtualNetworkDevice by the For Each. Every device in the
         ' list except the one being checked must be of that type, or the loop throws
@@ -252,7 +246,7 @@ Partial Public Class frmConfiguration
     ''' listening enabled count.
     ''' </summary>
     Private Sub CheckUdpPortIsAvailable(deviceReference As Integer, port As Integer)
-        Dim query = From d In mCurrentConfig.Devices Where d.Reference <> deviceReference
+        Dim query = From d In mCurrentConfig.Devices Where d.DeviceReference <> deviceReference
 
         For Each d As VirtualNetworkDevice In query
             If d.UdpListenEnabled Then
@@ -490,10 +484,10 @@ Partial Public Class frmConfiguration
 
             Dim hardwareLinesNode As Xml.Linq.XElement = presetNode.Element("hardwareLines")
             For Each hwl As Line In Me.mCurrentDevice.Lines
-                ' Preset lines are matched to device lines by Reference, not by position. Preset
-                ' entries with no matching reference are ignored. A non-numeric reference throws
+                ' Preset lines are matched to device lines by lineIndex, not by position. Preset
+                ' entries with no matching lineIndex are ignored. A non-numeric lineIndex throws
                 ' in CInt, which lands in the rollback below.
-                Dim lineNode As Xml.Linq.XElement = (From ln As Xml.Linq.XElement In hardwareLinesNode.Elements("hardwareLine") Where CInt(ln.Element("reference").Value) = hwl.Reference).FirstOrDefault()
+                Dim lineNode As Xml.Linq.XElement = (From ln As Xml.Linq.XElement In hardwareLinesNode.Elements("hardwareLine") Where CInt(ln.Element("lineIndex").Value) = hwl.LineIndex).FirstOrDefault()
                 If lineNode IsNot Nothing Then
                     Dim lineType As String = lineNode.Element("lineType").Value
                     ' TryParse sets its result to the enum's default value when parsing fails, and

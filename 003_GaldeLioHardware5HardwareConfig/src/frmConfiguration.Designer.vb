@@ -15,6 +15,7 @@ Partial Class frmConfiguration
         Me.lblActiveLowDesc = New System.Windows.Forms.Label()
         Me.tvwHardware = New System.Windows.Forms.TreeView()
         Me.cmdRefresh = New System.Windows.Forms.Button()
+        Me.cmdPatchBay = New System.Windows.Forms.Button()
         Me.lblQuerying = New System.Windows.Forms.Label()
         Me.tmrQueryHardware = New System.Windows.Forms.Timer(Me.components)
         Me.fraConfig = New System.Windows.Forms.GroupBox()
@@ -232,10 +233,20 @@ Partial Class frmConfiguration
         Me.tipMain.SetToolTip(Me.cmdRefresh, "Query the service for all hardware")
         Me.cmdRefresh.UseVisualStyleBackColor = True
         '
+        'cmdPatchBay
+        '
+        Me.cmdPatchBay.Location = New System.Drawing.Point(86, 9)
+        Me.cmdPatchBay.Name = "cmdPatchBay"
+        Me.cmdPatchBay.Size = New System.Drawing.Size(85, 23)
+        Me.cmdPatchBay.TabIndex = 1
+        Me.cmdPatchBay.Text = "&Patch Bay..."
+        Me.tipMain.SetToolTip(Me.cmdPatchBay, "Edit the links between device lines")
+        Me.cmdPatchBay.UseVisualStyleBackColor = True
+        '
         'lblQuerying
         '
         Me.lblQuerying.AutoSize = True
-        Me.lblQuerying.Location = New System.Drawing.Point(86, 14)
+        Me.lblQuerying.Location = New System.Drawing.Point(177, 14)
         Me.lblQuerying.Name = "lblQuerying"
         Me.lblQuerying.Size = New System.Drawing.Size(101, 13)
         Me.lblQuerying.TabIndex = 1
@@ -1235,6 +1246,7 @@ Partial Class frmConfiguration
         Me.Controls.Add(Me.txtEdit)
         Me.Controls.Add(Me.lblQuerying)
         Me.Controls.Add(Me.cmdRefresh)
+        Me.Controls.Add(Me.cmdPatchBay)
         Me.Controls.Add(Me.tvwHardware)
         Me.Controls.Add(Me.cmdClose)
         Me.Controls.Add(Me.cmdOK)

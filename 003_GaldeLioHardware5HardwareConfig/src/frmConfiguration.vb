@@ -104,4 +104,13 @@ Partial Public Class frmConfiguration : Inherits Form : Implements IHardwareCall
         BRDebug.ExitMethod()
     End Sub
 
+    ''' <summary>
+    ''' Opens the patch bay editor, which reads and saves the links through the service itself.
+    ''' </summary>
+    Private Sub cmdPatchBay_Click(sender As Object, e As EventArgs) Handles cmdPatchBay.Click
+        Using patchBay As New frmPatchBay
+            patchBay.ShowDialog(Me)
+        End Using
+    End Sub
+
 End Class

@@ -113,12 +113,12 @@ Partial Public Class frmConfiguration
             newLinkCol.Width = 50
             newLinkCol.ToolTipText = "Edit Active Times"
             newLinkCol.Visible = False
+            .Columns.Add(newLinkCol)
             newLinkCol.Text = "Times"
             newLinkCol.LinkColor = System.Drawing.Color.Blue
             newLinkCol.ActiveLinkColor = System.Drawing.Color.Blue
             newLinkCol.VisitedLinkColor = System.Drawing.Color.Blue
             newLinkCol.LinkBehavior = System.Windows.Forms.LinkBehavior.HoverUnderline
-            .Columns.Add(newLinkCol)
 
             'Time Type
             newCol = New DataGridViewTextBoxColumn

@@ -25,7 +25,7 @@ Public Class frmPatchBay
 
     Private mServer As IHardwareServer
     Private mFactory As DuplexChannelFactory(Of IHardwareServer)
-    Private mServicePort As Integer
+    Private mServicePort As Integer = Hardware.DefaultPort
 
     Public Function ReadTCPPortFromConfigFile() As Boolean
         Dim sXMLPath As String
@@ -94,9 +94,9 @@ Public Class frmPatchBay
         ReadTCPPortFromConfigFile()
 
         ' Every timeout is unlimited and every call is made on the UI thread. A service that stops
-        ' answering leaves the dialog waiting.
+        ' answering leaves the dialog waiting. The send timeout is the longest a socket takes.
         Dim tcp As New NetTcpBinding(SecurityMode.None, True)
-        tcp.SendTimeout = TimeSpan.MaxValue
+        tcp.SendTimeout = TimeSpan.FromMilliseconds(Integer.MaxValue)
         tcp.ReceiveTimeout = TimeSpan.MaxValue
         tcp.CloseTimeout = TimeSpan.MaxValue
         tcp.OpenTimeout = TimeSpan.MaxValue
@@ -364,7 +364,7 @@ Public Class frmPatchBay
 
             nResult = mServer.SetPatchBayConfiguration(mPatchBay)
             If nResult <> HardwareReturnCodeEnum.OK Then
-                ReportError("updating the Patch Bay configuration", nResult.ToString)
+                ReportError("updating the Patch Bay configuration", nResult.ToString, False)
             Else
                 ' Setting DialogResult closes the modal form only on success. After an error the
                 ' dialog stays open with the edits intact so OK can be retried.
@@ -505,7 +505,7 @@ Public Class frmPatchBay
         If MsgBox("Delete all links from the Patch Bay ?", MsgBoxStyle.YesNo Or MsgBoxStyle.Question, My.Application.Info.Title) = MsgBoxResult.Yes Then
             lvwLinks.BeginUpdate()
 
-            For Each it In lvwLinks.Items
+            For Each it In lvwLinks.Items.Cast(Of ListViewItem).ToList
                 link = TryCast(it.Tag, PatchBayLink)
                 If link IsNot Nothing Then
                     mPatchBay.Links.Remove(link)

@@ -13,7 +13,7 @@ Namespace My
 		
 		<Global.System.Diagnostics.DebuggerStepThroughAttribute()>  _
 		Protected Overrides Sub OnCreateMainForm()
-			Me.MainForm = Global.GaldeLio.Hardware5.HardwareConfig.frmMain
+			Me.MainForm = Global.GaldeLio.Hardware5.HardwareConfig.frmConfiguration
 		End Sub
 	End Class
 End Namespace

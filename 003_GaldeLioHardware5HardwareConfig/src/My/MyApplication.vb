@@ -42,6 +42,7 @@ Namespace My
 			___BRDebug.Append(p, DebugMode.Normal, DebugIndent.None)
 
 			Call GetVersionText()
+			System.Threading.SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
 			Call SetupUpdateHandlerAsync()
 
 		End Sub
@@ -172,9 +173,9 @@ Namespace My
 			Try
 				' Closing the main form ends the application because ShutDownStyle is
 				' AfterMainFormCloses. A failure here is ignored.
-				Dispatcher.CurrentDispatcher.Invoke(Sub()
+				Dispatcher.CurrentDispatcher.Invoke(DispatcherPriority.Send, New Action(Sub()
 														My.Application.MainForm.Close()
-													End Sub)
+													End Sub))
 			Catch ex As Exception
 
 			End Try
