@@ -227,11 +227,10 @@ Partial Public Class frmConfiguration
             Throw New Exception(String.Format("TCP Port {0} is already in use by the Hardware Service.", port))
         End If
 
-        Dim query = From d In mCurrentConfig.Devices Where d.DeviceReference <> deviceReference
+        Dim query = From d In mCurrentConfig.Devices.OfType(Of VirtualNetworkDevice)() Where d.DeviceReference <> deviceReference
 
-        ' Each other device is cast to VirtualNetworkDevice by the For Each. Every device in the
-        ' list except the one being checked must be of that type, or the loop throws
-        ' InvalidCastException.
+        ' Only the other virtual network devices are checked; other kinds of device have no
+        ' listen ports.
         For Each d As VirtualNetworkDevice In query
             If d.TcpListenEnabled Then
                 If d.TcpListenPort = port Then
@@ -246,7 +245,7 @@ Partial Public Class frmConfiguration
     ''' listening enabled count.
     ''' </summary>
     Private Sub CheckUdpPortIsAvailable(deviceReference As Integer, port As Integer)
-        Dim query = From d In mCurrentConfig.Devices Where d.DeviceReference <> deviceReference
+        Dim query = From d In mCurrentConfig.Devices.OfType(Of VirtualNetworkDevice)() Where d.DeviceReference <> deviceReference
 
         For Each d As VirtualNetworkDevice In query
             If d.UdpListenEnabled Then
