@@ -14,7 +14,7 @@ Public NotInheritable Class TestService
     Public Const RegistrationKey As String = "{ECECA602-9DAB-46F8-8E46-62B24AF38E18}"
     Public Const AdminPassword As String = "{8E78D5F0-B4F3-4744-9F2F-65007F36E7A6}"
 
-    Public ReadOnly Property ProfileName As String = "Tests" & Guid.NewGuid.ToString("N").Substring(0, 8)
+    Public ReadOnly Property ProfileName As String
     Public Property Server As HardwareServer
     Private ReadOnly _connections As New List(Of Connection)
     Private ReadOnly _factories As New List(Of ServiceModel.ChannelFactory)
@@ -22,7 +22,8 @@ Public NotInheritable Class TestService
     ''' <summary>
     ''' Starts the service; devicesXml, when given, is the devices element of the configuration.
     ''' </summary>
-    Public Sub New(Optional devicesXml As XElement = Nothing, Optional patchBayXml As XElement = Nothing)
+    Public Sub New(Optional devicesXml As XElement = Nothing, Optional patchBayXml As XElement = Nothing, Optional profile As String = Nothing)
+        ProfileName = If(profile, "Tests" & Guid.NewGuid.ToString("N").Substring(0, 8))
         If devicesXml IsNot Nothing Then
             Directory.CreateDirectory(Path.GetDirectoryName(ConfigFile))
             Dim config As XElement = <galdeLio.HardwareService5>
