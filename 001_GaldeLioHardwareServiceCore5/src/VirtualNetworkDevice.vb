@@ -203,7 +203,7 @@ Public Class VirtualNetworkDevice
                     _clients.Add(client)
                 End SyncLock
                 Logger?.Information("Client {Client} connected", client.RemoteEndPoint)
-                If SendCommandOnConnect Then client.Send(Encoding.UTF8.GetBytes(WithTerminator(OnConnectCommand)))
+                Greet(New NetworkStream(client, False))
                 StartThread(Sub()
                                 ReadStream(New NetworkStream(client, True))
                                 SyncLock _clients
@@ -315,12 +315,18 @@ Public Class VirtualNetworkDevice
     End Function
 
     Private Sub Send(text As String)
-        If text <> "" Then _outbox?.TryAdd(WithTerminator(text))
+        If text <> "" Then _outbox?.TryAdd(text & Decode(Terminator))
     End Sub
 
-    Private Function WithTerminator(encodedOrPlain As String) As String
-        Return Decode(encodedOrPlain) & Decode(Terminator)
-    End Function
+    ''' <summary>
+    ''' Sends the on-connect command with its terminator, when asked for, on a TCP connection that
+    ''' has just opened.
+    ''' </summary>
+    Private Sub Greet(stream As Stream)
+        If Not SendCommandOnConnect Then Return
+        Dim data As Byte() = Encoding.UTF8.GetBytes(Decode(OnConnectCommand) & Decode(Terminator))
+        stream.Write(data, 0, data.Length)
+    End Sub
 
     ''' <summary>
     ''' Sends queued commands in order on a thread of its own, so a slow peer does not hold up the
@@ -350,10 +356,7 @@ Public Class VirtualNetworkDevice
             _connection.GetStream.Write(data, 0, data.Length)
         Else
             Using client As New TcpClient(TcpConnectAddress, TcpConnectPort)
-                If SendCommandOnConnect Then
-                    Dim greeting As Byte() = Encoding.UTF8.GetBytes(WithTerminator(OnConnectCommand))
-                    client.GetStream.Write(greeting, 0, greeting.Length)
-                End If
+                Greet(client.GetStream)
                 client.GetStream.Write(data, 0, data.Length)
             End Using
         End If
@@ -364,10 +367,7 @@ Public Class VirtualNetworkDevice
             _connection?.Close()
             _connection = New TcpClient(TcpConnectAddress, TcpConnectPort)
             Logger?.Information("Connected to {Address}:{Port}", TcpConnectAddress, TcpConnectPort)
-            If SendCommandOnConnect Then
-                Dim greeting As Byte() = Encoding.UTF8.GetBytes(WithTerminator(OnConnectCommand))
-                _connection.GetStream.Write(greeting, 0, greeting.Length)
-            End If
+            Greet(_connection.GetStream)
         Catch ex As Exception
             _connection = Nothing
             Logger?.Error(ex, "Failed to connect to {Address}:{Port}: {Exception}", TcpConnectAddress, TcpConnectPort)
