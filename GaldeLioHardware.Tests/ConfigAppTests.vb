@@ -69,6 +69,34 @@ Public Class ConfigAppTests
     End Sub
 
     <Fact>
+    Public Sub ALineDescriptionTypedInItsCellIsKeptOnReturnAndNotOnEscape()
+        Using service As New TestService(Configuration(), profile:="Profile1")
+            UiThread.Run(Sub()
+                             Dim main = OpenAtNetworkDevice()
+                             Dim grid = Find(Of DataGridView)(main, "grdMain")
+                             Dim editor = Find(Of TextBox)(main, "txtEdit")
+                             For Each key In {Keys.Return, Keys.Escape}
+                                 grid.CurrentCell = grid.Rows(1).Cells(4)
+                                 grid.Focus()
+                                 ReleaseKey(grid, Keys.F2)
+                                 Assert.True(editor.Focused)
+                                 editor.Text = If(key = Keys.Return, "Cue light", "Other")
+                                 ReleaseKey(editor, key)
+                                 Pump(Function() False, 1)
+                                 Assert.False(editor.Visible)
+                                 Assert.Equal("Cue light", grid.Rows(1).Cells(4).Value)
+                             Next
+                             ClickWhenShown("Yes")
+                             ClickWhenShown("OK")
+                             Find(Of Button)(main, "cmdOK").PerformClick()
+                             main.Close()
+                         End Sub)
+            Dim device = service.Connect().QueryHardware3().Devices.Single(Function(d) d.DeviceReference = 300)
+            Assert.Equal("Cue light", device.Lines(1).Description)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SettingsThatCannotWorkAreRefusedWithTheirMessages()
         Using service As New TestService(Configuration(), profile:="Profile1")
             UiThread.Run(Sub()

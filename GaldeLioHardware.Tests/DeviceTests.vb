@@ -25,6 +25,22 @@ Public Class DeviceTests
     End Sub
 
     <Fact>
+    Public Sub ACommandSplitAcrossTcpWritesWaitsForItsTwoCharacterTerminator()
+        Using service As New TestService(Devices(NetworkDevice(settings:=<s><terminator>%0D%0A</terminator></s>))),
+              sender As New Net.Sockets.TcpClient("127.0.0.1", VndTcpPort)
+            Dim client As Connection = service.Connect()
+            Dim log As New EventLog(client)
+            client.Subscribe(300, 1)
+            For Each piece In {"LINE 1 ", "ON" & vbCrLf}
+                Dim data As Byte() = Text.Encoding.UTF8.GetBytes(piece)
+                sender.GetStream.Write(data, 0, data.Length)
+                Threading.Thread.Sleep(500)
+            Next
+            Assert.True(TestService.WaitFor(Function() log.Has(300, 1, True)))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AChangedNetworkOutputSendsItsTextByUdpAndTcp()
         Using udp As New UdpPeer(VndUdpSendPort), tcp As New TcpPeer(VndTcpConnectPort),
               service As New TestService(Devices(NetworkDevice(settings:=<s><terminator>%0D%0A</terminator></s>)))

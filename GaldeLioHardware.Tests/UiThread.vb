@@ -70,6 +70,14 @@ Friend Module UiThread
         timer.Start()
     End Sub
 
+    ''' <summary>
+    ''' Lets go of a key on the control, as the keyboard would once the window has the focus (with
+    ''' no window manager under Xvfb, no window is active to send keys to).
+    ''' </summary>
+    Public Sub ReleaseKey(control As Control, key As Keys)
+        control.GetType().GetMethod("OnKeyUp", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(control, {New KeyEventArgs(key)})
+    End Sub
+
     Public Function FindAll(parent As Control) As IEnumerable(Of Control)
         Return parent.Controls.Cast(Of Control).SelectMany(Function(c) {c}.Concat(FindAll(c)))
     End Function

@@ -243,7 +243,8 @@ Public Class VirtualNetworkDevice
                     pending.Append(Encoding.UTF8.GetString(buffer, 0, count))
                     Dim text As String = pending.ToString
                     Dim ending As String = Decode(Terminator)
-                    Dim last As Integer = If(ending = "", text.Length, text.LastIndexOf(ending, StringComparison.Ordinal) + ending.Length)
+                    Dim found As Integer = If(ending = "", text.Length, text.LastIndexOf(ending, StringComparison.Ordinal))
+                    Dim last As Integer = If(found < 0, 0, found + ending.Length)
                     If last > 0 Then
                         HandleText(text.Substring(0, last))
                         pending.Remove(0, last)

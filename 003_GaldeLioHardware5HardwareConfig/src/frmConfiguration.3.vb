@@ -171,8 +171,9 @@ Partial Public Class frmConfiguration
     End Function
 
     Private Sub txtEdit_LostFocus(ByVal sender As Object, ByVal e As System.EventArgs) Handles txtEdit.LostFocus
-        ' While the grid scrolls, losing focus does not commit or hide the editor.
-        If Not mGridScroll Then
+        ' While the grid scrolls, losing focus does not commit or hide the editor. Nor does it
+        ' once Return or Escape has closed the editor (Mono reports the loss after that).
+        If Not mGridScroll AndAlso txtEdit.Visible Then
             ShowEditControl(False, True)
         End If
     End Sub
