@@ -115,7 +115,7 @@ Friend Module Peers
 
     ''' <summary>
     ''' Forwards connections made to a loopback port on to the service from the loopback address,
-    ''' so that the service sees a caller whose address is not one of this machine's names.
+    ''' so that the service sees a caller on the loopback address, which is local.
     ''' </summary>
     Public NotInheritable Class LoopbackRelay
         Implements IDisposable

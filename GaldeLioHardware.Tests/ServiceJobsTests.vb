@@ -91,6 +91,14 @@ Public Class ServiceJobsTests
             SendTcp(VndTcpPort, "LINE 6 ON" & vbCr)
             Threading.Thread.Sleep(500)
             Assert.False(log.Has(300, 6, True))
+
+            Using relay As New LoopbackRelay
+                Dim onLoopback As IHardwareServer = service.OpenChannel(New Uri($"net.tcp://127.0.0.1:{relay.Port}/GaldeLio.HardwareService5"))
+                Dim handle As UInteger
+                Assert.Equal(HardwareReturnCodeEnum.OK, onLoopback.Register(TestService.RegistrationKey, "loopback monitor", handle, ""))
+                Assert.Equal(HardwareReturnCodeEnum.OK, onLoopback.SubscribeToMonitoring(handle))
+                Assert.Equal(HardwareReturnCodeEnum.OK, onLoopback.UnsubscribeFromMonitoring(handle))
+            End Using
         End Using
     End Sub
 
@@ -124,6 +132,7 @@ Public Class ServiceJobsTests
             Dim states As List(Of CurrentLineState) = client.GetAllLineStates(TestService.AdminPassword)
             Assert.Equal(24 + 16 + 255 + 16, states.Count)
             Assert.Contains(states, Function(s) s.LineIndex = 10 AndAlso s.State = HardwareLineStateEnum.Set AndAlso s.IsOn)
+            Assert.Empty(client.GetAllLineStates("wrong"))
         End Using
     End Sub
 
@@ -151,15 +160,15 @@ Public Class ServiceJobsTests
             Dim vnd As VirtualNetworkDevice = config.Devices.OfType(Of VirtualNetworkDevice).Single
             vnd.Description = "Renamed"
             vnd.OnExpression = "GO {0}"
+            config.Devices.Add(Nothing)
             Using relay As New LoopbackRelay
-                Dim remote As IHardwareServer = service.OpenChannel(New Uri($"net.tcp://127.0.0.1:{relay.Port}/GaldeLio.HardwareService5"))
-                Assert.Equal(HardwareReturnCodeEnum.PermissionDenied, remote.SetHardwareConfig(config))
-                Assert.DoesNotContain("Renamed", IO.File.ReadAllText(service.ConfigFile))
+                Dim onLoopback As IHardwareServer = service.OpenChannel(New Uri($"net.tcp://127.0.0.1:{relay.Port}/GaldeLio.HardwareService5"))
+                Assert.Equal(HardwareReturnCodeEnum.OK, onLoopback.SetHardwareConfig(config))
             End Using
             Assert.Equal(HardwareReturnCodeEnum.OK, service.OpenChannel().SetHardwareConfig(config))
 
             Assert.Contains("Renamed", IO.File.ReadAllText(service.ConfigFile))
-            Assert.Equal("Renamed", client.QueryHardware3().Devices.Single(Function(d) d.DeviceReference = 300).Description)
+            Assert.Equal("Renamed", client.QueryHardware3().Devices.Single(Function(d) d IsNot Nothing AndAlso d.DeviceReference = 300).Description)
             client.SubscribeToMonitoring()
             Dim log As New EventLog(client)
             SendTcp(VndTcpPort, "GO 4" & vbCr)

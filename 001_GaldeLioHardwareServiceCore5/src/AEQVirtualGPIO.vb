@@ -56,7 +56,7 @@ Public Class ReceiveAEQVirtualGPO
             _UdpClient.Close()
             ' Waits for ReceiveThread to signal that it has finished, with a timeout taken
             ' from DeviceBaseIndexXKeys. If the wait times out, the handle is disposed anyway.
-            _ThreadEvent.WaitOne(Me.DeviceBaseIndexXKeys)
+            _ThreadEvent?.WaitOne(Me.DeviceBaseIndexXKeys)
 
             Try
                 _UdpClient.Dispose()
@@ -139,7 +139,7 @@ Public Class ReceiveAEQVirtualGPO
     End Sub
 
     Public Overrides Function Open(logDir As String) As Boolean
-        Me.InitLog(Path.Combine(logDir, ___BRGeneral.SanitiseFilename(Me.Description, ""), ".log"))
+        Me.InitLog(Path.Combine(logDir, ___BRGeneral.SanitiseFilename(Me.Description, "") & ".log"))
         ___BRDebug.EnterMethod()
         Dim result As Boolean
         Try
@@ -155,8 +155,8 @@ Public Class ReceiveAEQVirtualGPO
             _ThreadEvent = New ManualResetEvent(False)
 
             ' Input arrives on this pool thread, so ReadInputs has nothing to do.
-            ThreadPool.QueueUserWorkItem(AddressOf ReceiveThread)
             _IsRunning = True
+            ThreadPool.QueueUserWorkItem(AddressOf ReceiveThread)
             HardwareServer.Instance.AddServerLogEntry(Nothing, String.Format("{0}: Device opened", Me.Description), HardwareServerLogEntry.StatusEnum.OK)
             Logger?.Information("Device Opened")
             result = True
@@ -348,7 +348,7 @@ Public Class SendAEQVirtualGPI
     End Function
 
     Public Overrides Function Open(logDir As String) As Boolean
-        Me.InitLog(Path.Combine(logDir, ___BRGeneral.SanitiseFilename(Me.Description, ""), ".log"))
+        Me.InitLog(Path.Combine(logDir, ___BRGeneral.SanitiseFilename(Me.Description, "") & ".log"))
         ___BRDebug.EnterMethod()
         Dim result As Boolean
         Try
@@ -365,8 +365,8 @@ Public Class SendAEQVirtualGPI
                 ___BRDebug.AppendException2(ex)
             End Try
 
-            ThreadPool.QueueUserWorkItem(AddressOf ConnectThread)
             _IsRunning = True
+            ThreadPool.QueueUserWorkItem(AddressOf ConnectThread)
             HardwareServer.Instance.AddServerLogEntry(Nothing, String.Format("{0}: Device opened", Me.Description), HardwareServerLogEntry.StatusEnum.OK)
             Logger?.Information("Device Opened")
             result = True

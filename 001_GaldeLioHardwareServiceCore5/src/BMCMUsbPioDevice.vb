@@ -113,7 +113,7 @@ Public Class BmcmUsbPioDevice
     ''' here makes the next WriteOutputs write every port again.
     ''' </summary>
     Public Overrides Function Open(logDir As String) As Boolean
-        InitLog(Path.Combine(logDir, SanitiseFilename(Description, ""),
+        InitLog(Path.Combine(logDir, SanitiseFilename(Description, "") &
                                            ".log"))
         Dim res As Boolean = False
         Me.CanFlash = True
@@ -150,9 +150,9 @@ Public Class BmcmUsbPioDevice
                             l = Lines.Where(Function(aLine) aLine.LineIndex = 17).FirstOrDefault 'select the the respective line
                     End Select
                     If l.LineType = HardwareLineTypeEnum.Input Then
-                        ad_set_line_direction(_deviceHandle, &H30000FF, INPUT)
+                        ad_set_line_direction(_deviceHandle, &H3000000 Or i, INPUT)
                     ElseIf l.LineType = HardwareLineTypeEnum.Output Then
-                        ad_set_line_direction(_deviceHandle, &H30000FF, OUTPUT)
+                        ad_set_line_direction(_deviceHandle, &H3000000 Or i, OUTPUT)
                     End If
                 Next
                 ' The states are read after the directions are set, so that line states match the

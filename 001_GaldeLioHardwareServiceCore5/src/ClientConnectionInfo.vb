@@ -7,11 +7,12 @@ Imports System.Runtime.Serialization
 Public NotInheritable Class ClientConnectionInfo
 
     Public Sub New()
+        mDeviceLines = New List(Of Tuple(Of Integer, Integer))
     End Sub
 
     ''' <summary>
-    ''' Only this constructor creates mDeviceLines. AddSubscription, RemoveSubscription and
-    ''' ClearSubscriptions need it, while the SubscribesTo checks return False without it.
+    ''' Both constructors create mDeviceLines, which AddSubscription, RemoveSubscription and
+    ''' ClearSubscriptions need; the SubscribesTo checks return False without it.
     ''' </summary>
     Public Sub New(ByRef iClientHandle As UInteger, ByRef callback As IHardwareCallback, ByRef sClientIDKey As String)
         ClientHandle = iClientHandle

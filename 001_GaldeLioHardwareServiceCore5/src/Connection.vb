@@ -90,6 +90,8 @@ Public NotInheritable Class Connection
             ServerBinding.SendTimeout = TimeSpan.FromSeconds(10)
             ServerBinding.ReceiveTimeout = TimeSpan.MaxValue
             ServerBinding.MaxReceivedMessageSize = 512000 '500k
+            ' A connection made by an earlier call is dropped, not left open.
+            mChannelFactory?.Abort()
             mChannelFactory = New DuplexChannelFactory(Of IHardwareServer)(Me, ServerBinding, ServerAddress)
             mServerChannel = mChannelFactory.CreateChannel
             mCommObject = mServerChannel
@@ -132,12 +134,14 @@ Public NotInheritable Class Connection
 
                 Case Else
                     Connect = Retval
+                    mChannelFactory.Abort()
             End Select
-            mState = HardwareClientConnectionStateEnum.Connected
+            mState = If(Connect = HardwareReturnCodeEnum.OK, HardwareClientConnectionStateEnum.Connected, HardwareClientConnectionStateEnum.Disconnected)
         Catch ex As Exception
             Dim Temp As String = ex.Message
             ___BRDebug.Append(Temp)
             mLastError = ex.Message
+            mChannelFactory?.Abort()
             Connect = HardwareReturnCodeEnum.CommunicationError
             mState = HardwareClientConnectionStateEnum.Invalid
         End Try
@@ -175,7 +179,8 @@ Public NotInheritable Class Connection
         Catch ex As Exception
             Dim Temp As String = "Error: " & ex.Message
             ___BRDebug.Append(Temp)
-            Return New List(Of CurrentLineState)
+            mLastError = ex.Message
+            Return Nothing
         End Try
     End Function
 
@@ -326,7 +331,7 @@ Public NotInheritable Class Connection
             Dim Temp As String = ex.Message
             ___BRDebug.Append(Temp)
             mLastError = ex.Message
-            Return HardwareLineStateEnum.Clear
+            Return HardwareLineStateEnum.Invalid
         End Try
     End Function
 

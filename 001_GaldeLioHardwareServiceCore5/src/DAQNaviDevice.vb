@@ -23,7 +23,7 @@ Public Class DAQNaviDevice
 
     Public Overrides Function Open(logDir As String) As Boolean
 
-        InitLog(System.IO.Path.Combine(logDir, ___BRGeneral.SanitiseFilename(Me.Description, ""), ".log"))
+        InitLog(System.IO.Path.Combine(logDir, ___BRGeneral.SanitiseFilename(Me.Description, "") & ".log"))
 
         CanFlash = True
         CanPulse = True
@@ -198,12 +198,13 @@ Public Class DAQNaviDevice
                 Me.mLastPortValue.Add(port, -1)
             End If
 
-            ' The port is written only when its byte has changed.
+            ' The port is written only when its byte has changed. A failed write (non-zero) keeps
+            ' the old byte, so the next call writes the port again.
             If outputs <> Me.mLastPortValue(port) Then
                 result = DaqNaviDevices.Write(Me.DeviceHandle, port, outputs)
             End If
 
-            Me.mLastPortValue(port) = outputs
+            If result = 0 Then Me.mLastPortValue(port) = outputs
         Next
     End Sub
 

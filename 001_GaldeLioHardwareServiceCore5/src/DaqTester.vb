@@ -119,16 +119,16 @@ Public Class DaqNaviDevices
     Friend Shared Function GetOutputDevicePresent(ByRef DeviceNumber As Integer) As Boolean
         Dim result As Boolean = True
 
-        If DeviceNumber < 0 OrElse DeviceNumber > mInputDevices.GetUpperBound(0) Then
-            Return True
+        If DeviceNumber < 0 OrElse DeviceNumber > mOutputDevices.GetUpperBound(0) Then
+            Return False
         End If
 
-        If mInputDevices(DeviceNumber) Is Nothing Then
-            Return True
+        If mOutputDevices(DeviceNumber) Is Nothing Then
+            Return False
         End If
 
-        If Not mInputDevices(DeviceNumber).Initialized Then
-            Return True
+        If Not mOutputDevices(DeviceNumber).Initialized Then
+            Return False
         End If
 
         Return result
@@ -323,7 +323,7 @@ Public Class DaqNaviDevices
                         info.ModuleIndex = 0
                         mOutputDevices(daqDevice.DeviceHandle).SelectedDevice = info
                         HardwareServer.Instance.AddServerLogEntry(Nothing, $"Opened DAQNavi device {info.DeviceNumber} {info.Description} for output", HardwareServerLogEntry.StatusEnum.OK)
-                        Msg = "Output Device is: " & mInputDevices(daqDevice.DeviceHandle).SelectedDevice.Description
+                        Msg = "Output Device is: " & mOutputDevices(daqDevice.DeviceHandle).SelectedDevice.Description
                         ___BRDebug.Append(Msg, DebugMode.Normal, DebugIndent.None)
                     Catch ex As Exception
                         HardwareServer.Instance.AddServerLogEntry(Nothing, $"Failed to open DAQNavi device {info.DeviceNumber} {info.Description} for output: {ex.Message}", HardwareServerLogEntry.StatusEnum.[Error])

@@ -165,6 +165,7 @@ Partial Public NotInheritable Class HardwareServer
             If Not Found Then
                 Append("Not registered")
                 UnRegister = HardwareReturnCodeEnum.NotRegistered
+                ExitMethod()
                 Exit Function
             Else
                 Append("Found client, unregistering")

@@ -93,15 +93,18 @@ Partial Public NotInheritable Class HardwareServer
                         ' Serialises the state change and pulse end propagation with other holders
                         ' of mMutex.
                         mMutex.WaitOne()
-                        lDevice.ChangeLineState(lineToUpdate, newOn, newState)
-                        ' Patched pulse ends are pushed only when the line was already pulsing.
-                        ' UpdatePatchedPulseEnds also returns at once unless the line's State is
-                        ' Pulse after ChangeLineState.
-                        If oldOn Then
-                            'now make sure we clear up any end-to-end links
-                            UpdatePatchedPulseEnds(New Tuple(Of DeviceBase, Line)(lDevice, lineToUpdate))
-                        End If
-                        mMutex.ReleaseMutex()
+                        Try
+                            lDevice.ChangeLineState(lineToUpdate, newOn, newState)
+                            ' Patched pulse ends are pushed only when the line was already pulsing.
+                            ' UpdatePatchedPulseEnds also returns at once unless the line's State is
+                            ' Pulse after ChangeLineState.
+                            If oldOn Then
+                                'now make sure we clear up any end-to-end links
+                                UpdatePatchedPulseEnds(New Tuple(Of DeviceBase, Line)(lDevice, lineToUpdate))
+                            End If
+                        Finally
+                            mMutex.ReleaseMutex()
+                        End Try
                         metricProperties = New Dictionary(Of String, Double)()
 
                         ' Comparing with Nothing compares the enum with its zero value. setCount
@@ -205,7 +208,6 @@ Partial Public NotInheritable Class HardwareServer
                     End If
                 End If
             Next
-            lDevice.HasSubscribers = True 'it will as we have a subscription
 
             Dim clientFound As Boolean = False
             Dim myClient As ClientConnectionInfo = Nothing
@@ -223,6 +225,7 @@ Partial Public NotInheritable Class HardwareServer
                 ___BRDebug.Append("Client handle not found")
                 Return HardwareReturnCodeEnum.NotRegistered
             End If
+            lDevice.HasSubscribers = True 'it will as we have a subscription
             Dim currentLine As Line
             Dim currentDevice As DeviceBase
             currentDevice = mConfig.Devices.Where(Function(x) x.DeviceReference = ServiceDeviceNumber).FirstOrDefault

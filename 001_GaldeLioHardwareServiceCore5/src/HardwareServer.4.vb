@@ -62,7 +62,7 @@ Partial Public NotInheritable Class HardwareServer
 		' This runs outside any Try, so a lookup failure propagates to the caller instead of
 		' returning False.
 		Dim hostEntry = Dns.GetHostEntry(My.Computer.Name)
-		mServerInfo = New ServerInfo(-1, hostEntry.HostName, My.Computer.Name, 12542)
+		mServerInfo = New ServerInfo(-1, hostEntry.HostName, My.Computer.Name, mTCPPort)
 		Dim devicesChecked As Integer
 		Dim success As Boolean
 		Try
@@ -302,13 +302,16 @@ Partial Public NotInheritable Class HardwareServer
 				' The mutex is held across both reading hardware and notifying clients, so a
 				' client change cannot land between the two.
 				mMutex.WaitOne() ' get access to hardware exclusively (to prevent client changing our data while looping through devices)
-				If mbActive Then
-					eventsNow = UpdateHardware()
-				End If
-				If mbActive Then
-					UpdateClients(eventsNow)
-				End If
-				mMutex.ReleaseMutex()
+				Try
+					If mbActive Then
+						eventsNow = UpdateHardware()
+					End If
+					If mbActive Then
+						UpdateClients(eventsNow)
+					End If
+				Finally
+					mMutex.ReleaseMutex()
+				End Try
 				If eventsNow.Count <> 0 Then
 					Dim setCount As Double = 0
 					Dim clearCount As Double = 0
@@ -343,6 +346,7 @@ Partial Public NotInheritable Class HardwareServer
 				End If
 			Catch ex As Exception
 				___BRDebug.Append("Error in UpdateThread: " & ex.Message, DebugMode.Normal, DebugIndent.None)
+				If mbActive Then Thread.Sleep(mLatency)
 			End Try
 		End While
 		If eventsNow Is Nothing = False Then eventsNow.Clear()

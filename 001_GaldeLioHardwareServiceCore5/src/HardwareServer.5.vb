@@ -394,7 +394,7 @@ Partial Public NotInheritable Class HardwareServer
 
         ' A client is treated as dead after 2.5 minutes with no successful contact. For
         ' example, last contact at 10:00:00 UTC means it is dropped by a check after 10:02:30.
-        mBadClients.AddRange(mClients.Where(Function(c) (c IsNot Nothing) AndAlso (c.LastCommunicationTime.AddMinutes(2.5) < DateTime.UtcNow)))
+        mBadClients.AddRange(mClients.Where(Function(c) (c IsNot Nothing) AndAlso (c.LastCommunicationTime.AddMinutes(2.5) < DateTime.UtcNow) AndAlso Not mBadClients.Contains(c)))
         Dim debugtext As String
 
         ' abort any TCP channels that appear to have died

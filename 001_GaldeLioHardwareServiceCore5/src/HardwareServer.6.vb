@@ -146,8 +146,9 @@ Partial Public NotInheritable Class HardwareServer
 
             For loop1 As Integer = 0 To NumDevs - 1
 
-                ' A single JoyCaps structure is reused for every index. A controller counts as
-                ' present only when wCaps is non-zero.
+                ' JoyCaps is cleared for every index, so a failed call leaves no earlier caps. A
+                ' controller counts as present only when wCaps is non-zero.
+                JoyCaps = New JOYCAPSW
                 modJoystick.NativeMethods.joyGetDevCapsW(loop1, JoyCaps, CType(JoyCapsSize, UInteger))
 
                 If JoyCaps.wCaps > 0 Then
@@ -359,10 +360,11 @@ Partial Public NotInheritable Class HardwareServer
 
             End If
             Dim ClientIPEndPoint As New IPEndPoint(clientAddress, clientEndpoint.Port)
-            ' Local addresses are those DNS returns for this machine's name. The caller's address
-            ' must match one of them as text, ignoring case, for the change to go ahead.
+            ' Local addresses are the loopback ones and those DNS returns for this machine's name.
+            ' The caller's address must be loopback or match one of them as text, ignoring case,
+            ' for the change to go ahead.
             Dim hostEntry As IPHostEntry = Dns.GetHostEntry(My.Computer.Name)
-            Dim LocalClient As Boolean = False
+            Dim LocalClient As Boolean = IPAddress.IsLoopback(ClientIPEndPoint.Address)
             For Each item In hostEntry.AddressList
                 If item.ToString.ToLower = ClientIPEndPoint.Address.ToString.ToLower Then
                     LocalClient = True
@@ -399,56 +401,58 @@ Partial Public NotInheritable Class HardwareServer
         ' Everything from closing the old devices to opening the new ones runs while holding
         ' mMutex. This includes the DAQ terminate and initialise.
         mMutex.WaitOne()
+        Try
+            'Stop all existing threads and close devices and lines
+            For Each d As DeviceBase In mConfig.Devices
+                ' A device that fails to close is logged and skipped, so the remaining devices are
+                ' still closed.
+                Try
+                    d.Logger?.Information("Closing device as HW Configuration changed")
+                    d.Close()
+                Catch ex As Exception
+                    ___BRDebug.Append($"Error closing device {d?.Description} : {ex.Message}")
+                End Try
+            Next
 
-        'Stop all existing threads and close devices and lines
-        For Each d As DeviceBase In mConfig.Devices
-            ' A device that fails to close is logged and skipped, so the remaining devices are
-            ' still closed.
-            Try
-                d.Logger?.Information("Closing device as HW Configuration changed")
-                d.Close()
-            Catch ex As Exception
-                ___BRDebug.Append($"Error closing device {d.Description} : {ex.Message}")
-            End Try
-        Next
+            ' Runs after the per-device closes and before the swap, so it acts on the old
+            ' configuration.
+            TerminateDAQDevices()
 
-        ' Runs after the per-device closes and before the swap, so it acts on the old
-        ' configuration.
-        TerminateDAQDevices()
+            'Change configuration
+            mConfig = newConfig
 
-        'Change configuration
-        mConfig = newConfig
+            ' Must come after the assignment so DAQ initialisation reads the new configuration.
+            InitialiseDAQDevices()
 
-        ' Must come after the assignment so DAQ initialisation reads the new configuration.
-        InitialiseDAQDevices()
+            'Add a log entry
+            AddServerLogEntry(Nothing, "Configuration updated", HardwareServerLogEntry.StatusEnum.OK)
 
-        'Add a log entry
-        AddServerLogEntry(Nothing, "Configuration updated", HardwareServerLogEntry.StatusEnum.OK)
+            For Each d As DeviceBase In (From d1 As DeviceBase In mConfig.Devices
+                                         Where d1 IsNot Nothing AndAlso
+                                         d1.Availability = AvailabilityEnum.Enabled)
+                ' ServerInfo and, for virtual network devices, the shared mutex must be set before
+                ' Open, which may use them.
+                d.ServerInfo = mServerInfo
+                If d.Type = HardwareDeviceTypeEnum.VirtualNetwork Then
+                    DirectCast(d, VirtualNetworkDevice).Mutex = mMutex
+                End If
+                Try
+                    d.Open(_logDir)
+                    d.Logger?.Information("Re-opened device as HW Configuration changed")
+                Catch ex As Exception
+                    ___BRDebug.Append($"Error opening device {d.Description} : {ex.Message}")
+                End Try
+                ' Cleared even when Open failed, so a device that could not open is not reported as
+                ' modified.
+                d.Modified = False
 
-        For Each d As DeviceBase In (From d1 As DeviceBase In mConfig.Devices
-                                     Where d1 IsNot Nothing AndAlso
-                                     d1.Availability = AvailabilityEnum.Enabled)
-            ' ServerInfo and, for virtual network devices, the shared mutex must be set before
-            ' Open, which may use them.
-            d.ServerInfo = mServerInfo
-            If d.Type = HardwareDeviceTypeEnum.VirtualNetwork Then
-                DirectCast(d, VirtualNetworkDevice).Mutex = mMutex
-            End If
-            Try
-                d.Open(_logDir)
-                d.Logger?.Information("Re-opened device as HW Configuration changed")
-            Catch ex As Exception
-                ___BRDebug.Append($"Error opening device {d.Description} : {ex.Message}")
-            End Try
-            ' Cleared even when Open failed, so a device that could not open is not reported as
-            ' modified.
-            d.Modified = False
+            Next
 
-        Next
+        Finally
+            mMutex.ReleaseMutex()
+        End Try
 
         ___BRDebug.ExitMethod()
-
-        mMutex.ReleaseMutex()
 
         Return HardwareReturnCodeEnum.OK
 
@@ -525,6 +529,11 @@ Partial Public NotInheritable Class HardwareServer
                     .ServerDeviceIndex = DeviceIndex
                     .DeviceLineIndex = LineIndex
                 End With
+            ElseIf clientInfo.HeartbeatLine.ServerDeviceIndex <> DeviceIndex OrElse clientInfo.HeartbeatLine.DeviceLineIndex <> LineIndex Then
+                ' One heartbeat line is recorded per client; another one would flash with nothing
+                ' to unregister it.
+                ___BRDebug.ExitMethod(HardwareReturnCodeEnum.AlreadyRegistered.ToString)
+                Return HardwareReturnCodeEnum.AlreadyRegistered
             End If
 
             'Make line state Flash

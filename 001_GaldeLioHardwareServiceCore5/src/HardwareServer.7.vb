@@ -230,6 +230,7 @@ Partial Public NotInheritable Class HardwareServer
 
     Public Function GetAllLineStates(Password As String) As List(Of CurrentLineState) Implements IHardwareServer.GetAllLineStates
         Dim allStates As New List(Of CurrentLineState)
+        If Password <> AdminPassword Then Return allStates
         Dim devs = mConfig.Devices.Where(Function(dev) dev IsNot Nothing AndAlso dev.Availability = AvailabilityEnum.Enabled)
         If devs IsNot Nothing AndAlso devs.Count <> 0 Then
             For Each dev In devs
@@ -309,7 +310,7 @@ Partial Public NotInheritable Class HardwareServer
                 Dim clientEndpoint As New Net.IPEndPoint(clientIP, cliContext.Port)
                 'Get client address and verify that it is the local machine
                 Dim hostEntries As Net.IPHostEntry = Net.Dns.GetHostEntry(My.Computer.Name)
-                Dim localMachine As Boolean = False
+                Dim localMachine As Boolean = Net.IPAddress.IsLoopback(clientEndpoint.Address)
                 For Each ip As Net.IPAddress In hostEntries.AddressList
                     If ip.ToString.ToLower = clientEndpoint.Address.ToString.ToLower Then
                         'Is the local machine
@@ -340,8 +341,8 @@ Partial Public NotInheritable Class HardwareServer
                 foundClient.SubscribesToMonitoring = False
                 AddServerLogEntry(foundClient, $"{foundClient.TheirConnectionReference}: Unsubscribed from Monitoring", HardwareServerLogEntry.StatusEnum.OK)
             End If
-            Dim ctxtProp As System.ServiceModel.Channels.RemoteEndpointMessageProperty = DirectCast(OperationContext.Current.IncomingMessageProperties(System.ServiceModel.Channels.RemoteEndpointMessageProperty.Name), System.ServiceModel.Channels.RemoteEndpointMessageProperty)
-            ExitMethod("Unsubscribe request from " & ctxtProp.Address)
+            Dim ctxtProp As System.ServiceModel.Channels.RemoteEndpointMessageProperty = DirectCast(OperationContext.Current?.IncomingMessageProperties(System.ServiceModel.Channels.RemoteEndpointMessageProperty.Name), System.ServiceModel.Channels.RemoteEndpointMessageProperty)
+            ExitMethod("Unsubscribe request from " & ctxtProp?.Address)
             Return HardwareReturnCodeEnum.OK
         Catch ex As Exception
             Append("Error unsubscribing from monitoring: " & ex.Message, DebugMode.Normal, DebugIndent.None)

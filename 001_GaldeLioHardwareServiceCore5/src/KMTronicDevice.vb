@@ -120,7 +120,7 @@ Imports GaldeLio.Common.Logging
     ' A second Open while already open returns at once, without resetting the log or re-reading
     ' states.
     If _IsOpen Then Return True
-    InitLog(IO.Path.Combine(logDir, ___BRGeneral.SanitiseFilename(Description, ""), ".log"))
+    InitLog(IO.Path.Combine(logDir, ___BRGeneral.SanitiseFilename(Description, "") & ".log"))
 
     ___BRDebug.EnterMethod()
     CanFlash = True
@@ -135,9 +135,8 @@ Imports GaldeLio.Common.Logging
         _IsOpen = OpenLan()
     End Select
 
-    HardwareServer.Instance.AddServerLogEntry(Nothing, $"{Description}: Device opened", HardwareServerLogEntry.StatusEnum.OK)
-
     If _IsOpen Then
+      HardwareServer.Instance.AddServerLogEntry(Nothing, $"{Description}: Device opened", HardwareServerLogEntry.StatusEnum.OK)
       Logger?.Information("Device Opened")
     End If
 
@@ -514,6 +513,8 @@ Imports GaldeLio.Common.Logging
 
           Catch ex As Exception
             Logger?.Error(ex, "Failed to write LAN outputs: {Exception}")
+            ' mLastState keeps the mask last sent, so the next call sends this one again.
+            Exit Sub
           End Try
 
         Case DeviceTypeEnum.USB
@@ -533,6 +534,8 @@ Imports GaldeLio.Common.Logging
             _SerialPort.Write(reportOut, 0, reportOut.Length)
           Catch ex As Exception
             Logger?.Error(ex, "Failed to write USB outputs: {Exception}")
+            ' mLastState keeps the mask last sent, so the next call sends this one again.
+            Exit Sub
           End Try
       End Select
     End If

@@ -36,7 +36,7 @@ Public NotInheritable Class Line
         End Set
     End Property
 
-    Public Function ToString() As String
+    Public Overrides Function ToString() As String
         Return String.Format("Line {0}, {1}", LineIndex, LineType)
     End Function
 

@@ -65,7 +65,7 @@ Public Class RS232Device
     End Sub
 
     Public Overrides Function Open(ByVal logDir As String) As Boolean
-        Me.InitLog(System.IO.Path.Combine(logDir, SanitiseFilename(Description), ".log"))
+        Me.InitLog(System.IO.Path.Combine(logDir, SanitiseFilename(Description) & ".log"))
         EnterMethod()
         Me.CanFlash = True
         Me.CanPulse = True
@@ -85,10 +85,10 @@ Public Class RS232Device
             Me.mSerialPort.PortName = PortName
             Me.mSerialPort.Open()
 
-            ' Change the input direction if user wants to 
+            ' Change the input direction if user wants to; a set bit makes the line an output
             Dim ConfigInputsMask As Integer
             For lineNum = 1 To 8
-                If Me.Lines(lineNum - 1).LineType = HardwareLineTypeEnum.Input Then
+                If Me.Lines(lineNum - 1).LineType = HardwareLineTypeEnum.Output Then
                     ConfigInputsMask = ConfigInputsMask Or CInt(2 ^ (lineNum - 1))
                 End If
             Next lineNum

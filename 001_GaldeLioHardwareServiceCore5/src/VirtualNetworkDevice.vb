@@ -118,7 +118,7 @@ Public Class VirtualNetworkDevice
 #Region "Opening and closing"
 
     Public Overrides Function Open(logDir As String) As Boolean
-        InitLog(Path.Combine(logDir, SanitiseFilename(Description), ".log"))
+        InitLog(Path.Combine(logDir, SanitiseFilename(Description) & ".log"))
         CanFlash = True
         CanPulse = True
         If LineCommands Is Nothing Then LineCommands = New List(Of VNDLineCommand)

@@ -114,10 +114,12 @@ Public Class XKeysDevice
         ' follow state.
         writeBytes(3) = If(theLine.IsOn, 1, 0)
         Dim writeResult As Integer = 404
-        ' Repeats the write for as long as WriteData returns 404, with no retry limit; any other
-        ' result ends the loop.
-        Do While writeResult = 404
+        Dim attempts As Integer = 0
+        ' Repeats the write while WriteData returns 404, at most 100 times, so a device that keeps
+        ' answering 404 cannot hold the output thread; any other result ends the loop.
+        Do While writeResult = 404 AndAlso attempts < 100
           writeResult = _pieDevice.WriteData(writeBytes)
+          attempts += 1
         Loop
         _lastOutputs(theLine.LineIndex) = theLine.IsOn
       End If
@@ -192,7 +194,7 @@ Public Class XKeysDevice
     BRDebug.EnterMethod()
 
     ' initialise the logs
-    InitLog(IO.Path.Combine(logDir, BRGeneral.SanitiseFilename(Description, ""), ".log"))
+    InitLog(IO.Path.Combine(logDir, BRGeneral.SanitiseFilename(Description, "") & ".log"))
 
     ' new subsystem will let this be properly set up
     CanFlash = False
