@@ -58,4 +58,32 @@ Public Class MonitorTests
                          End Sub)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub TheGeneralHelpersKeepTheirRules()
+        Assert.Equal(0, General("LimitKeys", Asc("."), GaldeLio.Hardware5.ServiceMonitor.CheckStringTypeEnum.Numbers))
+        Assert.Equal("50%", General("EscapeSqlText", "50%", False, False))
+
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.Equal("15/12/2026 10:20:30", General("ToFixedFormat", New Date(2026, 12, 15, 10, 20, 30), GaldeLio.Hardware5.ServiceMonitor.DateFormatEnum.dfDDMMYYYYHHMMSS))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+
+        Using cancel As New Threading.CancellationTokenSource, sleeper As Process = Process.Start("sleep", "0.2")
+            Dim exited As Task = General("WaitForExitAsync", sleeper, cancel.Token)
+            Assert.True(exited.Wait(5000))
+            cancel.Cancel()
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Calls a function of the monitor's ModGeneral module, which is not public.
+    ''' </summary>
+    Private Shared Function General(name As String, ParamArray args() As Object) As Object
+        Dim moduleType As Type = GetType(frmMain).Assembly.GetType("GaldeLio.Hardware5.ServiceMonitor.ModGeneral")
+        Return moduleType.GetMethod(name, Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, args)
+    End Function
 End Class

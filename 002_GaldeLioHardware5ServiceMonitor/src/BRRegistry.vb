@@ -400,6 +400,9 @@ Friend NotInheritable Class BRRegistry
                 Return ReturnCode.Unauthorised
             Catch exception6 As Exception
                 Return ReturnCode.OtherError
+            Finally
+                ' Using took registryKey while it was still Nothing, so the opened key is closed here.
+                registryKey?.Dispose()
             End Try
 
         End Using

@@ -348,21 +348,21 @@ Module ModGeneral
         'Remove [] characters by moving them out of the way to avoid microsoft special meaning
         inString = inString.Replace("[", ChrW(1)).Replace("]", ChrW(2))
 
-        ' On SQL Server, % and _ are wrapped in brackets only for LIKE values. Other engines
-        ' always get [%], and _ is left as it is. Example: "50%_O'Neil" as a SQL Server LIKE value
-        ' gives "50[%][_]O''Neil". A Nothing input throws.
+        ' % and _ are wrapped in brackets only for LIKE values: on SQL Server both, on other
+        ' engines only %. An opening bracket in a LIKE value becomes [[]. Example: "50%_O'Neil" as
+        ' a SQL Server LIKE value gives "50[%][_]O''Neil". A Nothing input throws.
         If isSqlServer Then
             If IsLIKEquery Then
                 'SQLServer thinks [%] is a literal percent.
                 inString = inString.Replace("%", "[%]")
                 inString = inString.Replace("_", "[_]")
             End If
-        Else
+        ElseIf IsLIKEquery Then
             inString = inString.Replace("%", "[%]")
         End If
 
         'Put sqared brackets back in
-        inString = inString.Replace(ChrW(1), "[").Replace(ChrW(2), "]")
+        inString = inString.Replace(ChrW(1), If(IsLIKEquery, "[[]", "[")).Replace(ChrW(2), "]")
 
         Return inString
     End Function
@@ -370,8 +370,9 @@ Module ModGeneral
 #Region "Validate Numbers"
     Public Function LimitKeys(ByVal keyAscii As Integer, ByVal LimitTo As CheckStringTypeEnum) As Integer
         Select Case keyAscii
-            ' Returning 0 discards the keypress. These keys pass whatever LimitTo is.
-            Case Keys.Escape, Keys.Delete, Keys.Tab, Keys.Return, Keys.Back
+            ' Returning 0 discards the keypress. These keys pass whatever LimitTo is. 127 is the
+            ' delete character; Keys.Delete is 46, the code of a full stop.
+            Case Keys.Escape, 127, Keys.Tab, Keys.Return, Keys.Back
                 'permitted anyway so far
                 Return keyAscii
             Case Else
@@ -431,9 +432,8 @@ Module ModGeneral
                 For i = 1 To maxChar
                     charVal = Asc(Mid$(check, i, 1))
 
-                    ' Digits 48–57 are not excluded by this test, so digits, letters and space all
-                    ' pass.
-                    If charVal <= 47 And charVal <> 32 Or charVal >= 58 And charVal <= 64 Or charVal >= 91 And charVal <= 96 Or charVal >= 123 Then
+                    ' Only letters and space pass this test.
+                    If charVal <= 57 And charVal <> 32 Or charVal >= 58 And charVal <= 64 Or charVal >= 91 And charVal <= 96 Or charVal >= 123 Then
                         'Not a alphaNumeric, upper  or lower case alphabetical value and Not a SPACE!
                         Return False
                     End If
@@ -623,7 +623,7 @@ Module ModGeneral
             ' Creates a delegate to cancel the task
             Dim cancelCallback As Action =
         Sub()
-            tcs.SetCanceled()
+            tcs.TrySetCanceled()
         End Sub
 
             cancellationToken.Register(cancelCallback)
@@ -735,7 +735,7 @@ Module ModGeneral
 
         If (requiredParts And TrimTimeParts.Secs) <> 0 Then
 
-            format = format & If(pad0, "\:ss", "\:%s")
+            format = format & If(format > "", "\:", "") & If(pad0, "ss", "%s")
         End If
         If (requiredParts And TrimTimeParts.Hundredths) <> 0 Then
 
@@ -896,21 +896,21 @@ Module ModGeneral
     Public Function ToFixedFormat(ByVal dt As DateTime, ByVal format As DateFormatEnum) As String
         Select Case format
             Case DateFormatEnum.dfDDMMYYYYHHMMSS
-                ' In a custom format, "/" and ":" are the current culture's separators, and no
-                ' culture is passed. Cultures with other separators therefore get different text.
-                Return dt.ToString("dd/MM/yyyy HH:mm:ss") ' "dd/MM/yyyy HH:mm:ss"
+                ' In a custom format, "/" and ":" are the culture's separators, so the invariant
+                ' culture is passed to keep the text the same on every machine.
+                Return dt.ToString("dd/MM/yyyy HH:mm:ss", CultureInfo.InvariantCulture) ' "dd/MM/yyyy HH:mm:ss"
             Case DateFormatEnum.dfYYYYMMDD
-                Return dt.ToString("yyyy-MM-dd")
+                Return dt.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)
             Case DateFormatEnum.dfYYYYMMDDHHMMSS
-                Return dt.ToString("yyyy-MM-dd HH:mm:ss")
+                Return dt.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)
             Case DateFormatEnum.dfYYYYMMDDHHMMSSFFF
-                Return dt.ToString("yyyy-MM-dd HH:mm:ss.fff")
+                Return dt.ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture)
             Case DateFormatEnum.dfHHMMSS
-                Return dt.ToString("HH:mm:ss") '"HH:mm:ss"
+                Return dt.ToString("HH:mm:ss", CultureInfo.InvariantCulture) '"HH:mm:ss"
             Case DateFormatEnum.dfYYYYMMDDHHMM
-                Return dt.ToString("yyyy-MM-dd HH:mm")
+                Return dt.ToString("yyyy-MM-dd HH:mm", CultureInfo.InvariantCulture)
             Case DateFormatEnum.dfHHMM
-                Return dt.ToString("HH:mm")
+                Return dt.ToString("HH:mm", CultureInfo.InvariantCulture)
             Case Else
                 Return dt.ToString
         End Select

@@ -19,7 +19,7 @@ Friend Class ___BRDebug
     Private Const MAX_INDENT_SPACES As Integer = 25
     Private Const EXCEPTION_DIG_LEVEL As Integer = 3
 
-    Private Shared _CustomFilePart As String
+    Private Shared _CustomFilePart As String = ""
     ''' <summary>
     ''' One counter is shared by every thread, so indentation is process-wide rather than per
     ''' thread. Interleaved enter and exit calls from different threads shift each other's indent.
@@ -194,7 +194,7 @@ Friend Class ___BRDebug
         If forceReInitialise OrElse Not (_Initialised OrElse _Initialising) Then
             _Initialising = True
             _CommandLineArgs = commandLineArgs
-            _CustomFilePart = customFilePart
+            _CustomFilePart = If(customFilePart, "")
             _FilePath = New StringBuilder("")
             Dim force_debugmode_to_off As Boolean = False
             Dim process_name As String = String.Empty
