@@ -54,6 +54,9 @@ Public Class ConfigAppTests
                              Dim main = OpenAtNetworkDevice()
                                  Find(Of TextBox)(main, "txtDeviceDesc").Text = "Studio"
                                  Find(Of TextBox)(main, "txtLineOnExpression").Text = "GO {0}"
+                                 Dim grid = Find(Of DataGridView)(main, "grdMain")
+                                 grid.CurrentCell = grid.Rows(1).Cells(1)
+                                 MenuItem(main, "mnuAppendLineIndices").PerformClick()
                                  ClickWhenShown("Yes")
                                  ClickWhenShown("OK")
                                  Find(Of Button)(main, "cmdOK").PerformClick()
@@ -95,6 +98,40 @@ Public Class ConfigAppTests
             Assert.Equal("Cue light", device.Lines(1).Description)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub AnAddedDeviceTakesAFreeReferenceAndAnEmptyPortFieldIsApplied()
+        Dim board As XElement = Device(HardwareDeviceTypeEnum.KMTronic, 500, 1, <additionalParameters>
+                                                                                   <deviceType>1</deviceType>
+                                                                                   <lanIpAddress>127.0.0.1</lanIpAddress>
+                                                                                   <lanUdpSourcePort><%= KMTronicLocalPort %></lanUdpSourcePort>
+                                                                                   <lanUdpDestinationPort><%= KMTronicPeerPort %></lanUdpDestinationPort>
+                                                                               </additionalParameters>)
+        board.Element("hardwareLines").Remove()
+        Using service As New TestService(Devices(NetworkDevice(), board, Device(HardwareDeviceTypeEnum.SendAEQ, 801)), profile:="Profile1")
+            UiThread.Run(Sub()
+                             Dim main = OpenAtNetworkDevice()
+                             Dim tree = Find(Of TreeView)(main, "tvwHardware")
+                             Dim deviceNodes = Function() tree.Nodes(0).Nodes.Cast(Of TreeNode).SelectMany(Function(n) n.Nodes.Cast(Of TreeNode)).Where(Function(n) TypeOf n.Tag Is DeviceBase).ToList
+                             Dim kmtronic = deviceNodes().Single(Function(n) CType(n.Tag, DeviceBase).DeviceReference = 500)
+                             tree.SelectedNode = kmtronic
+                             Find(Of TextBox)(main, "txtKMUDPDestinationPort").Text = ""
+                             MenuItem(main, "mnuAddSendAEQGPODevice").PerformClick()
+                             Assert.Equal(0, CType(kmtronic.Tag, KMTronicDevice).LanUdpDestinationPort)
+                             Dim senders = deviceNodes().Select(Function(n) CType(n.Tag, DeviceBase)).Where(Function(d) d.Type = HardwareDeviceTypeEnum.SendAEQ)
+                             Assert.Equal({801, 802}, senders.Select(Function(d) d.DeviceReference).OrderBy(Function(r) r))
+                             ClickWhenShown("No")
+                             main.Close()
+                         End Sub)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A menu item of the window, found by its name.
+    ''' </summary>
+    Private Shared Function MenuItem(main As Form, name As String) As ToolStripMenuItem
+        Return CType(main.GetType.GetProperty(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(main), ToolStripMenuItem)
+    End Function
 
     <Fact>
     Public Sub SettingsThatCannotWorkAreRefusedWithTheirMessages()

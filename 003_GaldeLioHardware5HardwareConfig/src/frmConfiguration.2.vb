@@ -37,14 +37,14 @@ Partial Public Class frmConfiguration
                 .Rows(i).Cells(1).Value = GetLineTypeDescription(device.Lines(i).LineType)
             Next i
 
-            Dim nExtraOutputStart As Integer = device.InputLineCount + device.ExtraOutputLineCount
-            For i = nExtraOutputStart To device.InputLineCount + device.ExtraOutputLineCount + device.OutputLineCount - 1
+            Dim nOutputStart As Integer = device.InputLineCount + device.ExtraInputLineCount
+            For i = nOutputStart To nOutputStart + device.OutputLineCount - 1
                 .Rows(i).Cells(0).Value = (i + 1).ToString()
                 .Rows(i).Cells(1).Value = GetLineTypeDescription(device.Lines(i).LineType)
             Next i
 
-            Dim nOutputStart As Integer = device.OutputLineCount
-            For i = nOutputStart To device.OutputLineCount + device.ExtraOutputLineCount - 1
+            Dim nExtraOutputStart As Integer = nOutputStart + device.OutputLineCount
+            For i = nExtraOutputStart To nExtraOutputStart + device.ExtraOutputLineCount - 1
                 With .Rows(i)
                     .Cells(0).Value = (i + 1).ToString()
                     .Cells(1).Value = GetLineTypeDescription(device.Lines(i).LineType)
@@ -458,6 +458,9 @@ Partial Public Class frmConfiguration
         Catch ex As Exception
             ___BRDebug.ReportError(" querying the hardware server ", ex, False)
 
+            ' Refresh is enabled again so the user can retry the query.
+            cmdRefresh.Enabled = True
+            lblQuerying.Visible = False
             Me.Cursor = Cursors.Default
 
             Return ' ---> EXIT SUB
@@ -552,7 +555,7 @@ Partial Public Class frmConfiguration
 
         End With
 
-        If root.Nodes.Count = 0 Then
+        If root.Nodes.Cast(Of TreeNode).All(Function(n) n.Nodes.Count = 0) Then
             root.Nodes.Add("NoDevices", "No compatible devices found.", 3, 3).ForeColor = Color.Gray
 
         End If
@@ -571,6 +574,8 @@ Partial Public Class frmConfiguration
         lblQuerying.Visible = False
 
 
+        ' The connection of an earlier query is closed before a new one is opened.
+        mClient?.Disconnect()
         mClient = New Connection("HWConfig")
 
         mClient.Server.Address = My.Computer.Name
@@ -645,7 +650,7 @@ Partial Public Class frmConfiguration
             ' AlwaysEnabled devices cannot be switched off, so the box is shown but locked.
             chkEnabled.Enabled = (mCurrentDevice.Availability <> AvailabilityEnum.AlwaysEnabled)
             ' If this differs from the box's current state, chkEnabled_CheckedChanged runs, which
-            ' reloads the details and sets BeenEdited.
+            ' reloads the details; its BeenEdited is ignored while _ChangingDevice is set.
             chkEnabled.Checked = bEnabled
 
         Else
@@ -713,7 +718,7 @@ Partial Public Class frmConfiguration
 
         ' This reads the tree node's own device rather than mCurrentDevice, which may be the copy
         ' taken from the config file.
-        Dim device As DeviceBase = TryCast(tvwHardware.SelectedNode.Tag, DeviceBase)
+        Dim device As DeviceBase = TryCast(tvwHardware.SelectedNode?.Tag, DeviceBase)
 
         If device IsNot Nothing Then
 
@@ -727,7 +732,7 @@ Partial Public Class frmConfiguration
 
         ShowDeviceDetails(device)
 
-        Dim bEnabled As Boolean = (device.Availability = AvailabilityEnum.Enabled)
+        Dim bEnabled As Boolean = (device IsNot Nothing AndAlso device.Availability = AvailabilityEnum.Enabled)
         ShowDeviceFrame(bEnabled)
         BeenEdited = True
 

@@ -188,8 +188,8 @@ Partial Public Class frmConfiguration
                 Modified = True
             End If
         Next
-        ' The flag is only set when at least one description cell was changed.
-        BeenEdited = Modified
+        ' The flag is only set when at least one description cell was changed, and never cleared.
+        If Modified Then BeenEdited = True
     End Sub
 
     Private Sub tvwHardware_BeforeSelect(ByVal sender As System.Object, ByVal e As System.Windows.Forms.TreeViewCancelEventArgs) Handles tvwHardware.BeforeSelect
@@ -503,10 +503,10 @@ Partial Public Class frmConfiguration
                         ' so the values for the unused mode are kept too.
                         dev.PortName = cboKMTronicSerialPort.Text
                         dev.LanIPAddress = txtKMUDPaddress.Text
-                        ' Unlike the checks above, this uses CInt on the raw text rather than
-                        ' Val.
-                        dev.LanUdpDestinationPort = CInt(txtKMUDPDestinationPort.Text)
-                        dev.LanUdpSourcePort = CInt(txtKMUDPSourcePort.Text)
+                        ' Like the checks above, this reads the text with Val, so an empty or
+                        ' non-numeric field gives 0.
+                        dev.LanUdpDestinationPort = CInt(Val(txtKMUDPDestinationPort.Text))
+                        dev.LanUdpSourcePort = CInt(Val(txtKMUDPSourcePort.Text))
 
                         dev.KMTronicDeviceType = If(optKMUDP.Checked, KMTronicDevice.DeviceTypeEnum.UDP, KMTronicDevice.DeviceTypeEnum.USB)
 
@@ -563,9 +563,10 @@ Partial Public Class frmConfiguration
             ReportError(" updating the hardware configuration ", ex, False)
             Append(ex.Message, DebugMode.Normal, DebugIndent.None)
         End Try
-        ' This runs after success and failure alike. The edited flag is cleared, so OK stays
-        ' disabled until the next edit, and Refresh and Close are enabled again.
-        BeenEdited = False
+        ' The edited flag is cleared only after a save, so OK stays disabled until the next edit;
+        ' after a failure it is enabled again to retry. Refresh and Close are enabled either way.
+        If bRet Then BeenEdited = False
+        cmdOK.Enabled = BeenEdited
         cmdRefresh.Enabled = True
         cmdClose.Enabled = True
         Cursor = Cursors.Default

@@ -416,9 +416,9 @@ Partial Public Class frmConfiguration
         lNewDevice.Availability = AvailabilityEnum.Available
 
         Dim lExistingSendAEQVirtualGPIs As IEnumerable(Of DeviceBase) = mCurrentConfig.Devices.Where(Function(d) Not d Is Nothing AndAlso d.Type = HardwareDeviceTypeEnum.SendAEQ)
-        ' The reference is 800 plus the current count of SendAEQ devices. For example, with two
-        ' existing it becomes 802.
-        lNewDevice.DeviceReference = 800 + lExistingSendAEQVirtualGPIs.Count
+        ' The reference is one more than the highest SendAEQ reference, or 800 for the first. For
+        ' example, with 800 and 801 existing it becomes 802, and with only 801 left it becomes 802.
+        lNewDevice.DeviceReference = If(lExistingSendAEQVirtualGPIs.Any, lExistingSendAEQVirtualGPIs.Max(Function(d) d.DeviceReference) + 1, 800)
         lNewDevice.Modified = True
 
         'Add new device to global device collection

@@ -382,14 +382,15 @@ Partial Public Class frmConfiguration
     End Sub
 
     ''' <summary>
-    ''' Assumes the grid has at least Lines.Count rows. Single mode resets cells 4, 6, 7 and 8 but
-    ''' leaves cell 1 unchanged.
+    ''' Assumes the grid has at least Lines.Count rows. Single mode resets cells 1, 4, 6, 7 and 8,
+    ''' the cells that advanced mode greys.
     ''' </summary>
     Private Sub SetAdvancedMatchLineColours()
         Dim mHVN As VirtualNetworkDevice = TryCast(Me.mCurrentDevice, VirtualNetworkDevice)
         If mHVN Is Nothing OrElse mHVN.StringMatchMode = VirtualNetworkDevice.StringMatchEnum.Single Then
             'Reset all matching-field backgrounds to white
             For i = 0 To Me.mCurrentDevice.Lines.Count - 1
+                grdMain.Rows(i).Cells(1).Style.BackColor = System.Drawing.Color.FromArgb(255, Drawing.Color.White)
                 grdMain.Rows(i).Cells(7).Style.BackColor = System.Drawing.Color.FromArgb(255, Drawing.Color.White)
                 grdMain.Rows(i).Cells(8).Style.BackColor = System.Drawing.Color.FromArgb(255, Drawing.Color.White)
                 grdMain.Rows(i).Cells(6).Style.BackColor = System.Drawing.Color.FromArgb(255, Drawing.Color.White)
@@ -499,7 +500,7 @@ Partial Public Class frmConfiguration
                     ' Val returns 0 for a missing element and for non-numeric text, so "1" or "-1"
                     ' gives True, while "0", "true" or no element gives False.
                     hwl.ActiveLow = Not Val(lineNode.Element("activeLow")?.Value()) = 0
-                    hwl.Description = If(lineNode.Element("description").Value(), hwl.Description)
+                    hwl.Description = If(lineNode.Element("description")?.Value(), hwl.Description)
                 End If
             Next
             Me.mCurrentDevice.SetAdditionalParametersXml(presetNode.Element("additionalParameters"))
@@ -508,8 +509,10 @@ Partial Public Class frmConfiguration
         Catch ex As Exception
             Try
                 ' Rollback picks the concrete type from Type and assigns a new object to
-                ' mCurrentDevice. A type not listed here keeps the partly applied preset. Errors
+                ' mCurrentDevice, which then takes the failed device's place in the configuration
+                ' and the tree. A type not listed here keeps the partly applied preset. Errors
                 ' during rollback are swallowed so the original error is still the one reported.
+                Dim failedDevice As DeviceBase = mCurrentDevice
                 Select Case mCurrentDevice.Type
                     Case HardwareDeviceTypeEnum.DAQNaviDevice
                         mCurrentDevice = JsonConvert.DeserializeObject(Of DAQNaviDevice)(oldHardwareService)
@@ -530,6 +533,10 @@ Partial Public Class frmConfiguration
                     Case HardwareDeviceTypeEnum.XKeysDevice
                         mCurrentDevice = JsonConvert.DeserializeObject(Of XKeysDevice)(oldHardwareService)
                 End Select
+                If mCurrentDevice IsNot failedDevice Then
+                    mCurrentConfig.Devices(mCurrentConfig.Devices.IndexOf(failedDevice)) = mCurrentDevice
+                    tvwHardware.SelectedNode.Tag = mCurrentDevice
+                End If
             Catch ex2 As Exception
                 ' ignore any issues
             End Try

@@ -446,7 +446,7 @@ Partial Public Class frmConfiguration
             If e.ColumnIndex <> mSelectionStartCol Then
                 ' Multi-cell selection
                 startRow = mSelectionStartRow
-                startCol = e.ColumnIndex
+                startCol = mSelectionStartCol
 
                 endRow = e.ColumnIndex
                 endCol = e.RowIndex
@@ -484,7 +484,7 @@ Partial Public Class frmConfiguration
 
                     ' Every row in the dragged range takes the opposite of the start row's value.
                     ' Rows do not each flip; they all end up the same.
-                    oldTF = (Me.grdMain.Rows(mSelectionStartRow).Cells(3).Value.ToString = "Y")
+                    oldTF = (CStr(Me.grdMain.Rows(mSelectionStartRow).Cells(3).Value) = "Y")
                     ' For an upward drag, e.RowIndex is below the start row, so this loop runs no
                     ' times.
                     For line = mSelectionStartRow To e.RowIndex
@@ -680,7 +680,9 @@ Partial Public Class frmConfiguration
                             newLineType = HardwareLineTypeEnum.Input_1
                         End If
 
-                        If mCurrentDevice.Type = HardwareDeviceTypeEnum.Virtual_Network_5 Then
+                        ' The block follows only a line that flipped; an InputOutput line leaves
+                        ' newLineType at None and its block untouched.
+                        If mCurrentDevice.Type = HardwareDeviceTypeEnum.Virtual_Network_5 AndAlso newLineType <> HardwareLineTypeEnum.None Then
 
                             Dim startLine As Integer
                             Dim endLine As Integer

@@ -192,8 +192,8 @@ Public Class frmPatchBay
 
     Private Sub cmdAdd_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdAdd.Click
         ' A link needs at least one available device, so Add stops before opening the link dialog
-        ' when there is none.
-        Dim col As IEnumerable(Of DeviceBase) = (From d As DeviceBase In mConfig.Devices Where d IsNot Nothing AndAlso d.Availability = AvailabilityEnum.Available)
+        ' when there is none, as when the hardware query failed.
+        Dim col As IEnumerable(Of DeviceBase) = (From d As DeviceBase In If(mConfig?.Devices, New List(Of DeviceBase)) Where d IsNot Nothing AndAlso d.Availability = AvailabilityEnum.Available)
 
         If col Is Nothing OrElse col.Count = 0 Then
             MsgBox("You cannot add a Patch Bay link as there are no available Devices.", MsgBoxStyle.Exclamation Or MsgBoxStyle.OkOnly, My.Application.Info.Title)
@@ -315,7 +315,8 @@ Public Class frmPatchBay
             End Select
 
             If device.Availability = AvailabilityEnum.Available Then
-                link.Status = PatchBayLink.StatusEnum.Ready
+                ' A first device found disabled above keeps the link disabled.
+                If link.Status <> PatchBayLink.StatusEnum.Disabled Then link.Status = PatchBayLink.StatusEnum.Ready
             Else
                 dev2Name &= " (disabled)"
                 link.Status = PatchBayLink.StatusEnum.Disabled
