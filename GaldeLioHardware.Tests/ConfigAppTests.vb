@@ -101,14 +101,7 @@ Public Class ConfigAppTests
 
     <Fact>
     Public Sub AnAddedDeviceTakesAFreeReferenceAndAnEmptyPortFieldIsApplied()
-        Dim board As XElement = Device(HardwareDeviceTypeEnum.KMTronic, 500, 1, <additionalParameters>
-                                                                                   <deviceType>1</deviceType>
-                                                                                   <lanIpAddress>127.0.0.1</lanIpAddress>
-                                                                                   <lanUdpSourcePort><%= KMTronicLocalPort %></lanUdpSourcePort>
-                                                                                   <lanUdpDestinationPort><%= KMTronicPeerPort %></lanUdpDestinationPort>
-                                                                               </additionalParameters>)
-        board.Element("hardwareLines").Remove()
-        Using service As New TestService(Devices(NetworkDevice(), board, Device(HardwareDeviceTypeEnum.SendAEQ, 801)), profile:="Profile1")
+        Using service As New TestService(Devices(NetworkDevice(), KMTronicLanBoard(), Device(HardwareDeviceTypeEnum.SendAEQ, 801)), profile:="Profile1")
             UiThread.Run(Sub()
                              Dim main = OpenAtNetworkDevice()
                              Dim tree = Find(Of TreeView)(main, "tvwHardware")

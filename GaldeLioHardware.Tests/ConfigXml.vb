@@ -57,6 +57,22 @@ Friend Module ConfigXml
         Return Device(HardwareDeviceTypeEnum.VirtualNetwork, reference, 1, parameters, 16, 8)
     End Function
 
+    ''' <summary>
+    ''' A KMTronic relay board on the LAN, reference 500, talking to 127.0.0.1 on the KMTronic ports.
+    ''' </summary>
+    Public Function KMTronicLanBoard() As XElement
+        Dim settings As XElement = <additionalParameters>
+                                       <deviceType>1</deviceType>
+                                       <portName></portName>
+                                       <lanIpAddress>127.0.0.1</lanIpAddress>
+                                       <lanUdpSourcePort><%= KMTronicLocalPort %></lanUdpSourcePort>
+                                       <lanUdpDestinationPort><%= KMTronicPeerPort %></lanUdpDestinationPort>
+                                   </additionalParameters>
+        Dim board As XElement = Device(HardwareDeviceTypeEnum.KMTronic, 500, 1, settings)
+        board.Element("hardwareLines").Remove()
+        Return board
+    End Function
+
     Public Function DaqDevice() As XElement
         Return Device(HardwareDeviceTypeEnum.AdvantechDAQNavi, 0, 0, Nothing, 8, 8)
     End Function

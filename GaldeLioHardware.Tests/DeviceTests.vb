@@ -153,15 +153,7 @@ Public Class DeviceTests
 
     <Fact>
     Public Sub AKMTronicLanBoardReportsAndSetsItsRelays()
-        Dim settings As XElement = <additionalParameters>
-                                       <deviceType>1</deviceType>
-                                       <portName></portName>
-                                       <lanIpAddress>127.0.0.1</lanIpAddress>
-                                       <lanUdpSourcePort><%= KMTronicLocalPort %></lanUdpSourcePort>
-                                       <lanUdpDestinationPort><%= KMTronicPeerPort %></lanUdpDestinationPort>
-                                   </additionalParameters>
-        Dim board As XElement = Device(HardwareDeviceTypeEnum.KMTronic, 500, 1, settings)
-        board.Element("hardwareLines").Remove()
+        Dim board As XElement = KMTronicLanBoard()
         Using peer As New UdpPeer(KMTronicPeerPort, Function(command) If(command = "FF0000", "01000000", Nothing)),
               service As New TestService(Devices(board))
             Dim client As Connection = service.Connect()

@@ -140,9 +140,12 @@ Friend Module Peers
             worker.Start()
         End Sub
 
-        Public ReadOnly Property Port As Integer
+        ''' <summary>
+        ''' The service's address through this relay.
+        ''' </summary>
+        Public ReadOnly Property ServiceUri As Uri
             Get
-                Return CType(_listener.LocalEndpoint, IPEndPoint).Port
+                Return New Uri($"net.tcp://127.0.0.1:{CType(_listener.LocalEndpoint, IPEndPoint).Port}/GaldeLio.HardwareService5")
             End Get
         End Property
 

@@ -93,7 +93,7 @@ Public Class ServiceJobsTests
             Assert.False(log.Has(300, 6, True))
 
             Using relay As New LoopbackRelay
-                Dim onLoopback As IHardwareServer = service.OpenChannel(New Uri($"net.tcp://127.0.0.1:{relay.Port}/GaldeLio.HardwareService5"))
+                Dim onLoopback As IHardwareServer = service.OpenChannel(relay.ServiceUri)
                 Dim handle As UInteger
                 Assert.Equal(HardwareReturnCodeEnum.OK, onLoopback.Register(TestService.RegistrationKey, "loopback monitor", handle, ""))
                 Assert.Equal(HardwareReturnCodeEnum.OK, onLoopback.SubscribeToMonitoring(handle))
@@ -162,7 +162,7 @@ Public Class ServiceJobsTests
             vnd.OnExpression = "GO {0}"
             config.Devices.Add(Nothing)
             Using relay As New LoopbackRelay
-                Dim onLoopback As IHardwareServer = service.OpenChannel(New Uri($"net.tcp://127.0.0.1:{relay.Port}/GaldeLio.HardwareService5"))
+                Dim onLoopback As IHardwareServer = service.OpenChannel(relay.ServiceUri)
                 Assert.Equal(HardwareReturnCodeEnum.OK, onLoopback.SetHardwareConfig(config))
             End Using
             Assert.Equal(HardwareReturnCodeEnum.OK, service.OpenChannel().SetHardwareConfig(config))
