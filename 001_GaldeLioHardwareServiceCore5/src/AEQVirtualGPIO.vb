@@ -54,9 +54,9 @@ Public Class ReceiveAEQVirtualGPO
 
         If _UdpClient IsNot Nothing Then
             _UdpClient.Close()
-            ' Waits for ReceiveThread to signal that it has finished, with a timeout taken
-            ' from DeviceBaseIndexXKeys. If the wait times out, the handle is disposed anyway.
-            _ThreadEvent?.WaitOne(Me.DeviceBaseIndexXKeys)
+            ' Waits up to a second for ReceiveThread to signal that it has finished. If the wait
+            ' times out, the handle is disposed anyway.
+            _ThreadEvent?.WaitOne(1000)
 
             Try
                 _UdpClient.Dispose()
@@ -394,8 +394,8 @@ Public Class SendAEQVirtualGPI
                 _isConnected = False
             Finally
                 ' Sleeps even after a successful connect, so the loop polls _isConnected every
-                ' DeviceBaseIndexXKeys interval until Close clears _IsRunning.
-                If _IsRunning Then Thread.Sleep(Me.DeviceBaseIndexXKeys)
+                ' second until Close clears _IsRunning.
+                If _IsRunning Then Thread.Sleep(1000)
             End Try
         Loop While _IsRunning
         ___BRDebug.ExitMethod()

@@ -4,7 +4,6 @@ Imports System.IO
 Imports System.Runtime.Serialization
 
 Imports GaldeLio.HardwareServiceCore5.LIBAD4.LIBAD
-Imports GaldeLio.HardwareServiceCore5.Extensions
 
 ''' <summary>
 ''' The device has 24 lines in three 8-line ports. Inputs take line indexes 1 to 16 (ports 1 and 2)
@@ -284,7 +283,7 @@ Public Class BmcmUsbPioDevice
                     If ln.ActiveLow Then
                         nowIsOn = Not nowIsOn
                     End If
-                    Dim newState As HardwareLineStateEnum = CType(If(nowIsOn, 1, 0), HardwareLineStateEnum)
+                    Dim newState As HardwareLineStateEnum = If(nowIsOn, HardwareLineStateEnum.Set, HardwareLineStateEnum.Clear)
                     ChangeLineState(l, nowIsOn, newState)
 
                 End If
@@ -324,7 +323,7 @@ Public Class BmcmUsbPioDevice
                     If ln.ActiveLow Then
                         nowIsOn = Not nowIsOn
                     End If
-                    Dim newState As HardwareLineStateEnum = CType(If(nowIsOn, 1, 0), HardwareLineStateEnum)
+                    Dim newState As HardwareLineStateEnum = If(nowIsOn, HardwareLineStateEnum.Set, HardwareLineStateEnum.Clear)
                     'ChangeLineState will validate the state and will take in to account flashing etc
                     ChangeLineState(l, nowIsOn, newState)
                 End If

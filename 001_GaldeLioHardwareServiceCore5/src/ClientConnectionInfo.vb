@@ -22,7 +22,7 @@ Public NotInheritable Class ClientConnectionInfo
     End Sub
 
     <DataMember>
-    Public Property ClientHandle As UInteger = 666666
+    Public Property ClientHandle As UInteger = Hardware.InvalidClientHandle
 
     <DataMember>
     Public Property HeartbeatLine As ClientLineSubscription
@@ -116,8 +116,8 @@ Public NotInheritable Class ClientConnectionInfo
         If mDeviceLines Is Nothing OrElse mDeviceLines.Count = 0 Then
             Return False
         End If
-        For Each sub1 In mDeviceLines
-            If sub1.Item1 = ServiceDeviceNumber AndAlso sub1.Item2 = LineNumber Then
+        For Each subscription In mDeviceLines
+            If subscription.Item1 = ServiceDeviceNumber AndAlso subscription.Item2 = LineNumber Then
                 Return True
             End If
         Next
@@ -129,9 +129,9 @@ Public NotInheritable Class ClientConnectionInfo
             Return False
         End If
 
-        For Each sub1 In mDeviceLines
+        For Each subscription In mDeviceLines
             ' Any subscribed line on the device counts.
-            If sub1.Item1 = ServiceDeviceNumber Then
+            If subscription.Item1 = ServiceDeviceNumber Then
                 Return True
             End If
         Next

@@ -34,7 +34,7 @@ Public NotInheritable Class Connection
     Private WithEvents mCommObject As System.ServiceModel.ICommunicationObject
     Private mServerChannel As IHardwareServer
     Private mChannelFactory As DuplexChannelFactory(Of IHardwareServer)
-    Private mClientHandle As UInteger = 666666
+    Private mClientHandle As UInteger = Hardware.InvalidClientHandle
     Private mLastError As String = ""
     Public Property ClientKey As String = ""
     Private mState As HardwareClientConnectionStateEnum

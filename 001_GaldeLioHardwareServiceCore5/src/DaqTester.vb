@@ -8,8 +8,6 @@ Imports Automation.BDaq
 Friend Class DaqTester
     Friend Shared Function IsDaqAvailable() As Boolean
 
-        Const Source As String = "IsDaqAvailable"
-
         ___BRDebug.EnterMethod()
         Dim Found As Boolean = False
 

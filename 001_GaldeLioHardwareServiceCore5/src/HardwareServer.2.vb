@@ -70,7 +70,7 @@ Partial Public NotInheritable Class HardwareServer
 
         Try
             Dim Client As ClientConnectionInfo
-            AvailHandle = 666666
+            AvailHandle = Hardware.InvalidClientHandle
             IsUsed = False
             Dim aClientCommIP As System.ServiceModel.Channels.RemoteEndpointMessageProperty = DirectCast(OperationContext.Current.IncomingMessageProperties(System.ServiceModel.Channels.RemoteEndpointMessageProperty.Name), System.ServiceModel.Channels.RemoteEndpointMessageProperty)
             Dim newIp As New IPEndPoint(Net.IPAddress.Parse(aClientCommIP.Address), aClientCommIP.Port)
@@ -95,7 +95,7 @@ Partial Public NotInheritable Class HardwareServer
                 End If
             Next j
 
-            If AvailHandle = 666666 Then
+            If AvailHandle = Hardware.InvalidClientHandle Then
                 Register = HardwareReturnCodeEnum.TooManyClients
                 ExitMethod("Too many clients")
                 Exit Function
@@ -194,7 +194,6 @@ Partial Public NotInheritable Class HardwareServer
         QueryHardware = New HardwareConfiguration
         Try
 
-            Dim cb1 As IHardwareCallback = OperationContext.Current.GetCallbackChannel(Of IHardwareCallback)()
             Dim aClientCommIP As System.ServiceModel.Channels.RemoteEndpointMessageProperty = DirectCast(OperationContext.Current.IncomingMessageProperties(System.ServiceModel.Channels.RemoteEndpointMessageProperty.Name), System.ServiceModel.Channels.RemoteEndpointMessageProperty)
 
             Append("Connection from " & aClientCommIP.Address)
@@ -216,7 +215,6 @@ Partial Public NotInheritable Class HardwareServer
         QueryHardware2 = New HardwareConfiguration
         Try
 
-            Dim cb1 As IHardwareCallback = OperationContext.Current.GetCallbackChannel(Of IHardwareCallback)()
             Dim aClientCommIP As System.ServiceModel.Channels.RemoteEndpointMessageProperty = DirectCast(OperationContext.Current.IncomingMessageProperties(System.ServiceModel.Channels.RemoteEndpointMessageProperty.Name), System.ServiceModel.Channels.RemoteEndpointMessageProperty)
 
             Append("Connection from " & aClientCommIP.Address)
@@ -238,7 +236,6 @@ Partial Public NotInheritable Class HardwareServer
 
         Try
 
-            Dim cb1 As IHardwareCallback = OperationContext.Current.GetCallbackChannel(Of IHardwareCallback)()
 
             Dim aClientCommIP As System.ServiceModel.Channels.RemoteEndpointMessageProperty = DirectCast(OperationContext.Current.IncomingMessageProperties(System.ServiceModel.Channels.RemoteEndpointMessageProperty.Name), System.ServiceModel.Channels.RemoteEndpointMessageProperty)
 

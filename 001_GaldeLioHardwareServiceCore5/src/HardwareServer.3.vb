@@ -17,9 +17,7 @@ Imports System.Environment
 Imports Serilog.Events
 Imports System.ComponentModel
 Imports PIEHidDotNet
-Imports GaldeLio.HardwareServiceCore5.HardwareConfigurationMigration
 Imports System.Xml.Serialization
-Imports GaldeLio.Common5.TimeoutException
 
 Partial Public NotInheritable Class HardwareServer
     Implements IHardwareServer, IDisposable

@@ -26,7 +26,7 @@ Partial Public NotInheritable Class HardwareServer
 			___BRDebug.ExitMethod("File " & dataDirectory & " not found, creating default hardware config...")
 			' The default port applies only when the file is created. An existing file supplies
 			' its own tcpPort.
-			mTCPPort = 12542
+			mTCPPort = Hardware.DefaultPort
 
 
 			' The freshly written default file is then read back below, so it passes through the

@@ -9,7 +9,6 @@ Imports System.Security
 Imports Automation.BDaq
 
 Imports Serilog
-Imports GaldeLio.Common5.Logging
 Imports GaldeLio.Common5
 Imports System.Data
 Imports Microsoft.AspNet.SignalR
@@ -33,42 +32,40 @@ Partial Public NotInheritable Class HardwareServer
             Exit Sub
         End If
 
-        Dim newEvents2 As New List(Of HardwareEvent)
+        Dim patchedEvents As New List(Of HardwareEvent)
 
         For Each patch In mPatchBay.Links
             For Each ev In newEvents
                 Dim PatchFound As Boolean = False
-                Dim dest1 As DeviceBase = Nothing
-                Dim dest1Line As Line = Nothing
-                Dim dest1LineId As Integer = -1
-                Dim dest2 As DeviceBase = Nothing
-                Dim dest2Line As Line = Nothing
-                Dim dest2LineId As Integer = -1
+                Dim sourceDevice As DeviceBase = Nothing
+                Dim sourceLineId As Integer = -1
+                Dim patchedDevice As DeviceBase = Nothing
+                Dim patchedLineId As Integer = -1
 
-                ' A TwoWay link is checked from its second side first. Either way, dest1 is
-                ' always the device that raised the event and dest2 is the device being
-                ' driven.
+                ' A TwoWay link is checked from its second side first. Either way,
+                ' sourceDevice is the device that raised the event and patchedDevice is the
+                ' device being driven.
                 If (patch.Direction = PatchBayLink.DirectionEnum.TwoWay) AndAlso (patch.Device2Reference = ev.ServiceDeviceIndex) AndAlso (patch.Line2Reference = ev.DeviceLineIndex) Then
-                    dest1 = mConfig.Devices.Where(Function(d As DeviceBase) d.DeviceReference = patch.Device2Reference).FirstOrDefault
-                    dest2 = mConfig.Devices.Where(Function(d As DeviceBase) d.DeviceReference = patch.Device1Reference).FirstOrDefault
-                    dest1LineId = patch.Line2Reference
-                    dest2LineId = patch.Line1Reference
+                    sourceDevice = mConfig.Devices.Where(Function(d As DeviceBase) d.DeviceReference = patch.Device2Reference).FirstOrDefault
+                    patchedDevice = mConfig.Devices.Where(Function(d As DeviceBase) d.DeviceReference = patch.Device1Reference).FirstOrDefault
+                    sourceLineId = patch.Line2Reference
+                    patchedLineId = patch.Line1Reference
                     PatchFound = True
                 End If
 
                 ' The PatchFound check keeps a TwoWay match from being overwritten. A OneWay
                 ' link only ever drives from side 1 to side 2.
                 If (PatchFound = False) AndAlso (patch.Device1Reference = ev.ServiceDeviceIndex) AndAlso (patch.Line1Reference = ev.DeviceLineIndex) Then
-                    dest1 = mConfig.Devices.Where(Function(d As DeviceBase) d.DeviceReference = patch.Device1Reference).FirstOrDefault
-                    dest2 = mConfig.Devices.Where(Function(d As DeviceBase) d.DeviceReference = patch.Device2Reference).FirstOrDefault
-                    dest1LineId = patch.Line1Reference
-                    dest2LineId = patch.Line2Reference
+                    sourceDevice = mConfig.Devices.Where(Function(d As DeviceBase) d.DeviceReference = patch.Device1Reference).FirstOrDefault
+                    patchedDevice = mConfig.Devices.Where(Function(d As DeviceBase) d.DeviceReference = patch.Device2Reference).FirstOrDefault
+                    sourceLineId = patch.Line1Reference
+                    patchedLineId = patch.Line2Reference
                     PatchFound = True
                 End If
 
-                If PatchFound AndAlso (dest1 IsNot Nothing) AndAlso (dest2 IsNot Nothing) Then
-                    Dim eventLine As Line = dest1.Lines.Where(Function(l As Line) l.LineIndex = dest1LineId).FirstOrDefault
-                    Dim patchedLine As Line = dest2.Lines.Where(Function(l As Line) l.LineIndex = dest2LineId).FirstOrDefault
+                If PatchFound AndAlso (sourceDevice IsNot Nothing) AndAlso (patchedDevice IsNot Nothing) Then
+                    Dim eventLine As Line = sourceDevice.Lines.Where(Function(l As Line) l.LineIndex = sourceLineId).FirstOrDefault
+                    Dim patchedLine As Line = patchedDevice.Lines.Where(Function(l As Line) l.LineIndex = patchedLineId).FirstOrDefault
 
                     If (eventLine IsNot Nothing) AndAlso (patchedLine IsNot Nothing) Then
                         ' If destination line is activated by another line the first check that the line is active
@@ -94,9 +91,9 @@ Partial Public NotInheritable Class HardwareServer
                             Case PatchBayLink.DirectionEnum.OneWay, PatchBayLink.DirectionEnum.TwoWay
                                 ' OneWay and TwoWay copy the on/off value of the event
                                 ' directly to the target line.
-                                If dest2.ChangeLineState(patchedLine, ev.IsOn, If(ev.IsOn, HardwareLineStateEnum.Set, HardwareLineStateEnum.Clear)) Then
-                                    ___BRDebug.Append(String.Format("Patching ""{0}"" line {1} to ""{2}"" line {3}", dest1.Description, eventLine.Description, dest2.Description, patchedLine.Description), DebugMode.Normal, DebugIndent.None)
-                                    newEvents2.Add(New HardwareEvent(dest2, patchedLine, mServerInfo))
+                                If patchedDevice.ChangeLineState(patchedLine, ev.IsOn, If(ev.IsOn, HardwareLineStateEnum.Set, HardwareLineStateEnum.Clear)) Then
+                                    ___BRDebug.Append(String.Format("Patching ""{0}"" line {1} to ""{2}"" line {3}", sourceDevice.Description, eventLine.Description, patchedDevice.Description, patchedLine.Description), DebugMode.Normal, DebugIndent.None)
+                                    patchedEvents.Add(New HardwareEvent(patchedDevice, patchedLine, mServerInfo))
 
                                 End If
                             Case PatchBayLink.DirectionEnum.OneWayPulse
@@ -112,9 +109,9 @@ Partial Public NotInheritable Class HardwareServer
                                             ' local time, for example a pulse at 12:00:00 ends
                                             ' at 12:00:01.
                                             patchedLine.PulseEnd = Now.AddSeconds(1.0)
-                                            If dest2.ChangeLineState(patchedLine, True, HardwareLineStateEnum.Pulse) Then
-                                                ___BRDebug.Append(String.Format("Patching ""{0}"" line {1} to ""{2}"" line {3}", dest1.Description, eventLine.Description, dest2.Description, patchedLine.Description), DebugMode.Normal, DebugIndent.None)
-                                                newEvents2.Add(New HardwareEvent(dest2, patchedLine, mServerInfo))
+                                            If patchedDevice.ChangeLineState(patchedLine, True, HardwareLineStateEnum.Pulse) Then
+                                                ___BRDebug.Append(String.Format("Patching ""{0}"" line {1} to ""{2}"" line {3}", sourceDevice.Description, eventLine.Description, patchedDevice.Description, patchedLine.Description), DebugMode.Normal, DebugIndent.None)
+                                                patchedEvents.Add(New HardwareEvent(patchedDevice, patchedLine, mServerInfo))
 
                                             End If
                                         End If
@@ -147,9 +144,9 @@ Partial Public NotInheritable Class HardwareServer
                                                     newIsOn = True
                                             End Select
 
-                                            If dest2.ChangeLineState(patchedLine, newIsOn, newState) Then
-                                                ___BRDebug.Append(String.Format("Patching ""{0}"" line {1} to ""{2}"" line {3}", dest1.Description, eventLine.Description, dest2.Description, patchedLine.Description), DebugMode.Normal, DebugIndent.None)
-                                                newEvents2.Add(New HardwareEvent(dest2, patchedLine, mServerInfo))
+                                            If patchedDevice.ChangeLineState(patchedLine, newIsOn, newState) Then
+                                                ___BRDebug.Append(String.Format("Patching ""{0}"" line {1} to ""{2}"" line {3}", sourceDevice.Description, eventLine.Description, patchedDevice.Description, patchedLine.Description), DebugMode.Normal, DebugIndent.None)
+                                                patchedEvents.Add(New HardwareEvent(patchedDevice, patchedLine, mServerInfo))
 
                                             End If
                                         End If
@@ -164,7 +161,7 @@ Partial Public NotInheritable Class HardwareServer
         ' Recursion handles chained patches: the lines changed in this pass are fed back in as
         ' new events. It stops only when a pass produces no events, because the guard at the
         ' top returns on an empty list.
-        DoPatchBay(newEvents2)
+        DoPatchBay(patchedEvents)
 
     End Sub
 

@@ -138,7 +138,7 @@ Partial Public NotInheritable Class HardwareServer
             ' Joystick device references start at 100 and go up by one per detected controller.
             ' They stay consecutive even when winmm indices are skipped, while DeviceHandle keeps
             ' the winmm index.
-            ref = 100
+            ref = DeviceBase.DeviceBaseIndexJoystick
 
             Dim NumDevs As Integer = CInt(modJoystick.NativeMethods.joyGetNumDevs())
             Dim JoyCaps As New JOYCAPSW
@@ -149,7 +149,7 @@ Partial Public NotInheritable Class HardwareServer
                 ' JoyCaps is cleared for every index, so a failed call leaves no earlier caps. A
                 ' controller counts as present only when wCaps is non-zero.
                 JoyCaps = New JOYCAPSW
-                modJoystick.NativeMethods.joyGetDevCapsW(loop1, JoyCaps, CType(JoyCapsSize, UInteger))
+                modJoystick.NativeMethods.joyGetDevCapsW(loop1, JoyCaps, CUInt(JoyCapsSize))
 
                 If JoyCaps.wCaps > 0 Then
                     Dim newJoy As New JoystickDevice With
@@ -221,14 +221,14 @@ Partial Public NotInheritable Class HardwareServer
         Dim Result As New List(Of DeviceBase)
         Dim Ports() As String
 
-        Dim Ref As Integer = 400
+        Dim Ref As Integer = DeviceBase.DeviceBaseIndexRS232
 
         Ports = SerialPort.GetPortNames()
 
         For Each p As String In Ports
             Dim newSerial As New RS232Device With
                 {
-                    .DeviceReference = CInt(400 + Val(Replace(p.ToUpper, "COM", ""))),
+                    .DeviceReference = CInt(DeviceBase.DeviceBaseIndexRS232 + Val(Replace(p.ToUpper, "COM", ""))),
                     .PortName = p,
                     .Availability = AvailabilityEnum.Disabled
                 }
@@ -249,14 +249,14 @@ Partial Public NotInheritable Class HardwareServer
         Dim Result As New List(Of DeviceBase)
         Dim Ports() As String
 
-        Dim Ref As Integer = 500
+        Dim Ref As Integer = DeviceBase.DeviceBaseIndexKMTronic
 
         Ports = SerialPort.GetPortNames()
 
         For Each p As String In Ports
             Dim newKMTronic As New KMTronicDevice With
                 {
-                    .DeviceReference = CInt(500 + Val(Replace(p.ToUpper, "COM", ""))),
+                    .DeviceReference = CInt(DeviceBase.DeviceBaseIndexKMTronic + Val(Replace(p.ToUpper, "COM", ""))),
                     .PortName = p,
                     .Availability = AvailabilityEnum.Disabled
                 }
@@ -294,7 +294,7 @@ Partial Public NotInheritable Class HardwareServer
                     Dim newD = New BmcmUsbPioDevice
                     newD.Description = "USB-PIO Device " & i
                     newD.DeviceIdOrSerial = CStr(i)
-                    newD.DeviceReference = 600 + i
+                    newD.DeviceReference = DeviceBase.DeviceBaseIndexBmcmUsbPio + i
                     newD.Availability = AvailabilityEnum.Disabled
                     rv.Add(newD)
                 End If

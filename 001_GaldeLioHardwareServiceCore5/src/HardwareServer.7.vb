@@ -81,7 +81,7 @@ Partial Public NotInheritable Class HardwareServer
         EnterMethod()
         Dim resultsHtml As String = ""
         Try
-            Const TBLSTYART = "<table cellpadding='0' cellspacing='0' style='width:100%;background-color: lightgray;height:28px;margin:5px;border:0px'>"
+            Const TBLSTART = "<table cellpadding='0' cellspacing='0' style='width:100%;background-color: lightgray;height:28px;margin:5px;border:0px'>"
             Const TBLEND = "</table>"
             Dim count As Integer = 1
             'This will create a bunch of foldable DIV's based on the events in the LogEvents collection.
@@ -94,7 +94,7 @@ Partial Public NotInheritable Class HardwareServer
             resultsHtml += "<tr><td align='center' style='background-color: lightgray;text-align:center;background-color:#dddddd'>Service Information</td></tr>"
             resultsHtml += "</table>"
             resultsHtml += "<table><tr><td>Service Start Time:</td><td>" & mStartTimeUtc.ToLocalTime & "</td></tr></table>"
-            resultsHtml += TBLSTYART
+            resultsHtml += TBLSTART
             resultsHtml += "<tr style='background-color: #eeeeee'>"
             resultsHtml += String.Format("<td style='width:24px;text-align:center'><img src='{0}' onclick=""javascript:ToggleElementExpanded(this, 'serverDiv');""></img></td>", IMAGE_PLUS_BASE64)
             resultsHtml += "<td>Service Event Log</td></tr>"
@@ -136,7 +136,7 @@ Partial Public NotInheritable Class HardwareServer
             resultsHtml += String.Format("<img id='minusImage' style='display:none;' src='{0}'></img>", IMAGE_MINUS_BASE64)
 
             For Each cli As ClientConnectionInfo In mClients
-                resultsHtml += TBLSTYART
+                resultsHtml += TBLSTART
                 resultsHtml += "<tr style='background-color: #eeeeee'>"
                 resultsHtml += String.Format("<td style='width:24px;text-align:center'><img src='{0}' onclick=""javascript:ToggleElementExpanded(this, 'clientDiv", IMAGE_PLUS_BASE64) & count & "');""></img></td>"
                 resultsHtml += "<td>" & Net.WebUtility.HtmlEncode(cli.TheirConnectionReference) & "</td></tr>"
@@ -173,7 +173,7 @@ Partial Public NotInheritable Class HardwareServer
                 If theDevClients Is Nothing OrElse theDevClients.Count = 0 Then Continue For
                 resultsHtml += String.Format("<table><tr><td>{0} connections:</td></tr></table>", Net.WebUtility.HtmlEncode(vn.Description))
                 For Each ep As Net.Sockets.Socket In theDevClients
-                    resultsHtml += TBLSTYART
+                    resultsHtml += TBLSTART
                     resultsHtml += "<tr style='background-color: #eeeeee'>"
                     Dim userIPV4 As Net.IPAddress = DirectCast(ep.RemoteEndPoint, Net.IPEndPoint).Address.MapToIPv4
                     Dim userIP As String

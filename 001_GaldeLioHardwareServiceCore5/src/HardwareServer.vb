@@ -2,7 +2,6 @@ Imports System.ServiceModel
 Imports System.ServiceModel.Description
 Imports System.IO
 Imports System.ComponentModel
-Imports ClassLibraryPIE
 Imports GaldeLio.Common5
 Imports Automation.BDaq
 Imports System.Threading
@@ -92,7 +91,7 @@ Partial Public NotInheritable Class HardwareServer
             End If
             Try
                 ' 3. Create a combined list of clients and bad clients and workout a handle to use
-                Const invalidClientHandle As UInt32 = 666666
+                Const invalidClientHandle As UInt32 = Hardware.InvalidClientHandle
                 Dim clientHandle As UInt32 = invalidClientHandle
                 Dim inUse As Boolean = False
                 Call Append("Register request from HTTP " & ipAddress, DebugMode.Normal, DebugIndent.None)

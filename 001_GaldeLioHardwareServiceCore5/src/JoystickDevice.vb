@@ -81,7 +81,7 @@ Public Class JoystickDevice
         ' and no new events arise.
         If Me.DeviceHandle >= 0 Then
             JoyInfo.dwSize = 64
-            JoyInfo.dwFlags = 1216 Or &H3F ' buttons, POV and centred, plus the X, Y, Z, R, U and V axes
+            JoyInfo.dwFlags = modJoystick.NativeConstants.JOY_RETURNBUTTONS Or modJoystick.NativeConstants.JOY_RETURNPOV Or modJoystick.NativeConstants.JOY_RETURNCENTERED Or &H3F ' plus the X, Y, Z, R, U and V axes
 
             If modJoystick.NativeMethods.joyGetPosEx(CUInt(Me.DeviceHandle), JoyInfo) = 0 Then
                 Dim theState As Boolean

@@ -5,7 +5,6 @@ Imports System.Net.Sockets
 Imports System.Runtime.Serialization
 Imports System.Text
 Imports System.Xml.Linq
-Imports GaldeLio.Common.Logging
 
 ''' <summary>
 ''' KMTronic USB/LAN Switch Board Device Definition
@@ -367,7 +366,7 @@ Imports GaldeLio.Common.Logging
 
             ' A reply shorter than eight bytes makes Array.Copy throw. The catch below logs it and
             ' leaves the flag unset.
-            Array.Copy(CType(bytesReceived, System.Array), CType(responseBuffer, System.Array), 8)
+            Array.Copy(bytesReceived, responseBuffer, 8)
             Dim s As String = Encoding.ASCII.GetString(responseBuffer)
 
             For lineNumber As Integer = 1 To OutputLineCount
@@ -378,7 +377,7 @@ Imports GaldeLio.Common.Logging
               ' into True, and any other character throws. That exception is caught below before
               ' HaveReadOutputStates is set, so the next call asks again.
               Dim lineIsOn As Boolean = CBool(s.Substring(lineNumber - 1, 1))
-              Dim newState As HardwareLineStateEnum = CType(If(lineIsOn, 1, 0), HardwareLineStateEnum)
+              Dim newState As HardwareLineStateEnum = If(lineIsOn, HardwareLineStateEnum.Set, HardwareLineStateEnum.Clear)
               ChangeLineState(theLine, lineIsOn, newState)
 
               ' Line n maps to bit n-1, so relay 3 on adds 4. This matches the mask that
@@ -416,7 +415,7 @@ Imports GaldeLio.Common.Logging
             For lineNumber As Integer = 1 To OutputLineCount
               Dim theLine As Line = Lines(InputLineCount + lineNumber - 1)
               Dim lineIsOn As Boolean = reportInBuff(lineNumber - 1) <> 0
-              Dim newState As HardwareLineStateEnum = CType(If(lineIsOn, 1, 0), HardwareLineStateEnum)
+              Dim newState As HardwareLineStateEnum = If(lineIsOn, HardwareLineStateEnum.Set, HardwareLineStateEnum.Clear)
               ChangeLineState(theLine, lineIsOn, newState)
 
               If lineIsOn Then readState = readState Or CByte(2 ^ (lineNumber - 1))

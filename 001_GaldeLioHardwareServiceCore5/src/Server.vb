@@ -1,5 +1,3 @@
-Imports GaldeLio.Common.Logging
-Imports GaldeLio.Common.Configuration.Serialisation
 Imports System.ServiceModel
 Imports System.ServiceModel.Description
 Imports System.Runtime.InteropServices

@@ -23,7 +23,7 @@ Public NotInheritable Class ServerInfo
     ''' Represents the IP port.
     ''' </summary>
     <DataMember()>
-    Public Property Port As Integer = 12542
+    Public Property Port As Integer = Hardware.DefaultPort
 
     ''' <summary>
     ''' Holds the description for the service.
@@ -74,7 +74,7 @@ Public NotInheritable Class ServerInfo
     ''' <param name="sAddress">Represents the IP address of the server.</param>
     ''' <param name="desc">Holds the description for the service.</param>
     ''' <param name="iPort">Holds the port.</param>
-    Public Sub New(ByRef ID As Integer, ByRef sAddress As String, ByRef desc As String, Optional ByRef iPort As Integer = 12542)
+    Public Sub New(ByRef ID As Integer, ByRef sAddress As String, ByRef desc As String, Optional ByRef iPort As Integer = Hardware.DefaultPort)
         ' Parameters are ByRef but never assigned, so callers' variables are unchanged. The
         ' iPort default matches the Port initial value.
         Me.New()
