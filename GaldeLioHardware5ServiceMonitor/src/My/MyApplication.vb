@@ -53,7 +53,7 @@ Namespace My
         End Sub
 
         Private Sub MyApplication_UnhandledException(sender As Object, e As UnhandledExceptionEventArgs) Handles Me.UnhandledException
-            AppendException(CInt(DebugMode.Error), e.Exception)
+            AppendException(DebugMode.Error, e.Exception)
         End Sub
 
         Public Property VersionText As String = ""
@@ -61,19 +61,17 @@ Namespace My
 
         Private Sub GetVersionText()
             Dim thisAssembly As Reflection.Assembly = Reflection.Assembly.GetExecutingAssembly
-            Dim v As String = ""
             Dim myFvi = FileVersionInfo.GetVersionInfo(thisAssembly.Location)
             Dim fvi As String = myFvi.FileVersion
-            Dim ver = GetInformationalVersion(Reflection.Assembly.GetExecutingAssembly)
+            Dim ver = GetInformationalVersion(thisAssembly)
             ' VB string comparison treats Nothing as "", so a missing ProductVersion also falls
             ' back to the assembly version.
             If ver = "" Then
                 ver = My.Application.Info.Version.ToString
             End If
-            v = $"Version {ver} (v{fvi})"
+            VersionText = $"Version {ver} (v{fvi})"
 
             GetBuildText(myFvi)
-            VersionText = v
 
         End Sub
         Public Sub GetBuildText(fvi As FileVersionInfo)
