@@ -1,5 +1,4 @@
 Imports GaldeLio.HardwareServiceCore5
-Imports GaldeLio.HardwareServiceCore5.HardwareWCFContractLibrary
 Imports System.ServiceModel
 Imports System.ComponentModel
 

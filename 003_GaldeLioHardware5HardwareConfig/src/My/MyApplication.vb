@@ -1,4 +1,3 @@
-Imports HardwareService
 Imports Xceed.Wpf.Toolkit
 Imports GaldeLio.Common5
 Imports NetSparkleUpdater

@@ -4,7 +4,6 @@ Imports System.ServiceModel.Description
 Imports System.ServiceProcess
 Imports GaldeLio.Common5
 Imports GaldeLio.HardwareServiceCore5
-Imports Sound
 
 Partial Public Class frmConfiguration
     Inherits Form
@@ -385,18 +384,18 @@ Partial Public Class frmConfiguration
             Exit Sub
         End If
         ' The single ReceiveAEQ device always gets reference 900.
-        lNewDevice.DeviceReference = 900
+        lNewDevice.DeviceReference = DeviceBase.DeviceBaseIndexAeqGpi
         lNewDevice.Modified = True
 
         'Add new device to global device collection
         mCurrentConfig.Devices.Add(lNewDevice)
 
         'Add new device into treeview
-        Dim lSerialNode As TreeNode = tvwHardware.Nodes(0).Nodes("AeqGpoRoot")
-        Dim lNewNode As TreeNode = lSerialNode.Nodes.Add("", lNewDevice.Description, 9, 9)
+        Dim lAeqGpoNode As TreeNode = tvwHardware.Nodes(0).Nodes("AeqGpoRoot")
+        Dim lNewNode As TreeNode = lAeqGpoNode.Nodes.Add("", lNewDevice.Description, Icon_AeqGpo, Icon_AeqGpo)
         lNewNode.Tag = lNewDevice
 
-        lSerialNode.Expand()
+        lAeqGpoNode.Expand()
 
         tvwHardware.SelectedNode = lNewNode
 
@@ -418,18 +417,18 @@ Partial Public Class frmConfiguration
         Dim lExistingSendAEQVirtualGPIs As IEnumerable(Of DeviceBase) = mCurrentConfig.Devices.Where(Function(d) Not d Is Nothing AndAlso d.Type = HardwareDeviceTypeEnum.SendAEQ)
         ' The reference is one more than the highest SendAEQ reference, or 800 for the first. For
         ' example, with 800 and 801 existing it becomes 802, and with only 801 left it becomes 802.
-        lNewDevice.DeviceReference = If(lExistingSendAEQVirtualGPIs.Any, lExistingSendAEQVirtualGPIs.Max(Function(d) d.DeviceReference) + 1, 800)
+        lNewDevice.DeviceReference = If(lExistingSendAEQVirtualGPIs.Any, lExistingSendAEQVirtualGPIs.Max(Function(d) d.DeviceReference) + 1, DeviceBase.DeviceBaseIndexAeqGpo)
         lNewDevice.Modified = True
 
         'Add new device to global device collection
         mCurrentConfig.Devices.Add(lNewDevice)
 
         'Add new device into treeview
-        Dim lSerialNode As TreeNode = tvwHardware.Nodes(0).Nodes("AeqGpiRoot")
-        Dim lNewNode As TreeNode = lSerialNode.Nodes.Add("", lNewDevice.Description, 9, 9)
+        Dim lAeqGpiNode As TreeNode = tvwHardware.Nodes(0).Nodes("AeqGpiRoot")
+        Dim lNewNode As TreeNode = lAeqGpiNode.Nodes.Add("", lNewDevice.Description, Icon_AeqGpi, Icon_AeqGpi)
         lNewNode.Tag = lNewDevice
 
-        lSerialNode.Expand()
+        lAeqGpiNode.Expand()
 
         tvwHardware.SelectedNode = lNewNode
 
@@ -526,7 +525,7 @@ Partial Public Class frmConfiguration
 
         'Add new device into treeview
         Dim lNetworkNode As TreeNode = tvwHardware.Nodes(0).Nodes("NetworkRoot")
-        Dim lNewNode As TreeNode = lNetworkNode.Nodes.Add("", lNewDevice.Description, 4, 4)
+        Dim lNewNode As TreeNode = lNetworkNode.Nodes.Add("", lNewDevice.Description, Icon_Network, Icon_Network)
         lNewNode.Tag = lNewDevice
 
         lNetworkNode.Expand()
@@ -661,11 +660,11 @@ Partial Public Class frmConfiguration
         mCurrentConfig.Devices.Add(lNewDevice)
 
         'Add new device into treeview
-        Dim lSerialNode As TreeNode = tvwHardware.Nodes(0).Nodes("KMTronicRoot")
-        Dim lNewNode As TreeNode = lSerialNode.Nodes.Add("", lNewDevice.Description, 4, 4)
+        Dim lKMTronicNode As TreeNode = tvwHardware.Nodes(0).Nodes("KMTronicRoot")
+        Dim lNewNode As TreeNode = lKMTronicNode.Nodes.Add("", lNewDevice.Description, 4, 4)
         lNewNode.Tag = lNewDevice
 
-        lSerialNode.Expand()
+        lKMTronicNode.Expand()
 
         tvwHardware.SelectedNode = lNewNode
 

@@ -3,7 +3,6 @@
 Imports System.ServiceModel
 Imports System.ServiceModel.Channels
 Imports GaldeLio.Common5
-Imports GaldeLio.Common5.Diagnostics
 Imports GaldeLio.HardwareServiceCore5
 
 #End Region
@@ -26,41 +25,41 @@ Partial Public Class frmConfiguration
         With grdMain
 
             For i = 0 To device.InputLineCount - 1
-                .Rows(i).Cells(0).Value = (i + 1).ToString()
+                .Rows(i).Cells(ColumnLine).Value = (i + 1).ToString()
 
-                .Rows(i).Cells(1).Value = GetLineTypeDescription(device.Lines(i).LineType)
+                .Rows(i).Cells(ColumnType).Value = GetLineTypeDescription(device.Lines(i).LineType)
             Next i
 
             Dim nExtraInputStart As Integer = device.InputLineCount
             For i = nExtraInputStart To device.InputLineCount + device.ExtraInputLineCount - 1
-                .Rows(i).Cells(0).Value = (i + 1).ToString
-                .Rows(i).Cells(1).Value = GetLineTypeDescription(device.Lines(i).LineType)
+                .Rows(i).Cells(ColumnLine).Value = (i + 1).ToString
+                .Rows(i).Cells(ColumnType).Value = GetLineTypeDescription(device.Lines(i).LineType)
             Next i
 
             Dim nOutputStart As Integer = device.InputLineCount + device.ExtraInputLineCount
             For i = nOutputStart To nOutputStart + device.OutputLineCount - 1
-                .Rows(i).Cells(0).Value = (i + 1).ToString()
-                .Rows(i).Cells(1).Value = GetLineTypeDescription(device.Lines(i).LineType)
+                .Rows(i).Cells(ColumnLine).Value = (i + 1).ToString()
+                .Rows(i).Cells(ColumnType).Value = GetLineTypeDescription(device.Lines(i).LineType)
             Next i
 
             Dim nExtraOutputStart As Integer = nOutputStart + device.OutputLineCount
             For i = nExtraOutputStart To nExtraOutputStart + device.ExtraOutputLineCount - 1
                 With .Rows(i)
-                    .Cells(0).Value = (i + 1).ToString()
-                    .Cells(1).Value = GetLineTypeDescription(device.Lines(i).LineType)
+                    .Cells(ColumnLine).Value = (i + 1).ToString()
+                    .Cells(ColumnType).Value = GetLineTypeDescription(device.Lines(i).LineType)
                 End With
             Next i
 
             For i = 0 To device.Lines.Count - 1
                 With .Rows(i)
-                    .Cells(4).Value = If(device.Lines(i).Description, "") ' Display any previously set description.
+                    .Cells(ColumnDescription).Value = If(device.Lines(i).Description, "") ' Display any previously set description.
                     ' Alpha is forced to 255 so the swatch is always opaque, whatever the high
                     ' byte of the stored colour integer. The selection colour is set to match so
                     ' selecting the row does not hide the swatch.
-                    .Cells(2).Style.BackColor = System.Drawing.Color.FromArgb(255, System.Drawing.Color.FromArgb(device.Lines(i).Color))
-                    .Cells(2).Style.SelectionBackColor = System.Drawing.Color.FromArgb(255, System.Drawing.Color.FromArgb(device.Lines(i).Color))
+                    .Cells(ColumnColor).Style.BackColor = System.Drawing.Color.FromArgb(255, System.Drawing.Color.FromArgb(device.Lines(i).Color))
+                    .Cells(ColumnColor).Style.SelectionBackColor = System.Drawing.Color.FromArgb(255, System.Drawing.Color.FromArgb(device.Lines(i).Color))
 
-                    .Cells(3).Value = IIf(device.Lines(i).ActiveLow, "Y", "")
+                    .Cells(ColumnActiveLow).Value = IIf(device.Lines(i).ActiveLow, "Y", "")
                     SetAdvancedMatchLineColours()
                 End With
             Next i
@@ -68,7 +67,7 @@ Partial Public Class frmConfiguration
             ShowAdvancedVNDLineConfig(device)
         End With
 
-        grdMain.Columns(3).Visible = (device.Type <> HardwareDeviceTypeEnum.Network)
+        grdMain.Columns(ColumnActiveLow).Visible = (device.Type <> HardwareDeviceTypeEnum.Network)
         lblActiveLowDesc.Visible = (device.Type <> HardwareDeviceTypeEnum.Network)
 
         mbLoading = True ' Stop change events triggering BeenEdited in the code below.
@@ -466,27 +465,27 @@ Partial Public Class frmConfiguration
             Return ' ---> EXIT SUB
         End Try
 
-        Dim root As TreeNode = tvwHardware.Nodes.Add("Root", "Hardware Devices", 2, 2)
+        Dim root As TreeNode = tvwHardware.Nodes.Add("Root", "Hardware Devices", Icon_Folder, Icon_Folder)
 
         With root.Nodes
             Dim nodeAdvantechRoot As TreeNode = .Add("DAQRoot", "Advantech DAQNavi Devices",
-                                                     2, 2)
+                                                     Icon_Folder, Icon_Folder)
             Dim nodeBMCMRoot As TreeNode = .Add("BMCMRoot", "BMCM USB-PIO Devices",
-                                                2, 2)
+                                                Icon_Folder, Icon_Folder)
             Dim nodeJoystickRoot As TreeNode = .Add("JoyRoot", "Joystick Devices",
-                                                    2, 2)
+                                                    Icon_Folder, Icon_Folder)
             Dim nodeKMTronicRoot As TreeNode = .Add("KMTronicRoot", "KMTronic Relay Devices",
-                                                    2, 2)
+                                                    Icon_Folder, Icon_Folder)
             Dim nodeSerialRoot As TreeNode = .Add("SerialRoot", "Serial Port Devices",
-                                                  2, 2)
+                                                  Icon_Folder, Icon_Folder)
             Dim nodeNetworkRoot As TreeNode = .Add("NetworkRoot", "Virtual Network Devices",
-                                                   2, 2)
+                                                   Icon_Folder, Icon_Folder)
             Dim nodeAeqGpoRoot As TreeNode = .Add("AeqGpoRoot", "Receive From AEQ Virtual GPO",
-                                                  2, 2)
+                                                  Icon_Folder, Icon_Folder)
             Dim nodeAeqGpiRoot As TreeNode = .Add("AeqGpiRoot", "Send To AEQ Virtual GPI",
-                                                  2, 2)
+                                                  Icon_Folder, Icon_Folder)
             Dim nodeXKeysRoot As TreeNode = .Add("XKeysRoot", "X-Keys Devices",
-                                                 2, 2)
+                                                 Icon_Folder, Icon_Folder)
 
             ' A device whose type has no case here keeps parentNode as Nothing and is left out of
             ' the tree.
@@ -497,36 +496,36 @@ Partial Public Class frmConfiguration
                 Select Case dev.Type
 
                     Case HardwareDeviceTypeEnum.Advantech
-                        imageIndex = 0
+                        imageIndex = Icon_HardwareCard
                         parentNode = nodeAdvantechRoot
 
                     Case HardwareDeviceTypeEnum.Joystick
-                        imageIndex = 1
+                        imageIndex = Icon_Joystick
                         parentNode = nodeJoystickRoot
 
                     Case HardwareDeviceTypeEnum.Network
-                        imageIndex = 4
+                        imageIndex = Icon_Network
                         parentNode = nodeNetworkRoot
 
                     Case HardwareDeviceTypeEnum.RS232
-                        imageIndex = 5
+                        imageIndex = Icon_RS232
                         parentNode = nodeSerialRoot
 
                     Case HardwareDeviceTypeEnum.BmcmUsbPio
-                        imageIndex = 6
+                        imageIndex = Icon_BMCMUSBPIO
                         parentNode = nodeBMCMRoot
 
 
                     Case HardwareDeviceTypeEnum.KMTronic
-                        imageIndex = 7
+                        imageIndex = Icon_KMTronic
                         parentNode = nodeKMTronicRoot
 
                     Case HardwareDeviceTypeEnum.SendAEQVirtualGPI
-                        imageIndex = 9
+                        imageIndex = Icon_AeqGpi
                         parentNode = nodeAeqGpiRoot
 
                     Case HardwareDeviceTypeEnum.ReceiveAEQVirtualGPO
-                        imageIndex = 9
+                        imageIndex = Icon_AeqGpo
                         parentNode = nodeAeqGpoRoot
 
                     Case HardwareDeviceTypeEnum.XKeys
@@ -556,7 +555,7 @@ Partial Public Class frmConfiguration
         End With
 
         If root.Nodes.Cast(Of TreeNode).All(Function(n) n.Nodes.Count = 0) Then
-            root.Nodes.Add("NoDevices", "No compatible devices found.", 3, 3).ForeColor = Color.Gray
+            root.Nodes.Add("NoDevices", "No compatible devices found.", Icon_Exclamation, Icon_Exclamation).ForeColor = Color.Gray
 
         End If
 

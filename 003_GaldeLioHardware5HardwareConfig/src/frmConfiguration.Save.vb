@@ -183,7 +183,7 @@ Partial Public Class frmConfiguration
         For Each cell As DataGridViewCell In grdMain.SelectedCells
             ' Column 4 is the line description. The number added is 1-based, so the cell in
             ' row index 2 gets " 3".
-            If cell.ColumnIndex = 4 Then
+            If cell.ColumnIndex = ColumnDescription Then
                 cell.Value &= " " & cell.RowIndex + 1
                 Modified = True
             End If
@@ -238,9 +238,9 @@ Partial Public Class frmConfiguration
                 ' column 3 holds "Y" for active low, and column 4 holds the line description.
                 For i As Integer = 0 To grdMain.Rows.Count - 1
                     Dim deviceLine As Line = mCurrentDevice.Lines.Item(i)
-                    deviceLine.ActiveLow = grdMain.Rows(i).Cells(3).Value & "" = "Y"
-                    deviceLine.Color = grdMain.Rows(i).Cells(2).Style.BackColor.ToArgb
-                    deviceLine.Description = grdMain.Rows(i).Cells(4).Value & ""
+                    deviceLine.ActiveLow = grdMain.Rows(i).Cells(ColumnActiveLow).Value & "" = "Y"
+                    deviceLine.Color = grdMain.Rows(i).Cells(ColumnColor).Style.BackColor.ToArgb
+                    deviceLine.Description = grdMain.Rows(i).Cells(ColumnDescription).Value & ""
 
                 Next
 
@@ -659,8 +659,8 @@ Partial Public Class frmConfiguration
                 If Not updatedColor.Equals(Drawing.Color.Empty) Then 'i.e. if a value has been assigned in the above Select Case.
                     ' Column 0 shows the live state. The selection colour is set as well so
                     ' the state still shows on a selected row.
-                    Me.grdMain.Rows(hWreceivedEvent.DeviceLineIndex).Cells(0).Style.BackColor = updatedColor
-                    Me.grdMain.Rows(hWreceivedEvent.DeviceLineIndex).Cells(0).Style.SelectionBackColor = updatedColor
+                    Me.grdMain.Rows(hWreceivedEvent.DeviceLineIndex).Cells(ColumnLine).Style.BackColor = updatedColor
+                    Me.grdMain.Rows(hWreceivedEvent.DeviceLineIndex).Cells(ColumnLine).Style.SelectionBackColor = updatedColor
                 End If
             End If
         Next hWreceivedEvent

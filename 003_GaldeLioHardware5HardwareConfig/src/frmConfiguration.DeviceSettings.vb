@@ -203,14 +203,14 @@ Partial Public Class frmConfiguration
     ''' other device type.
     ''' </summary>
     Private Sub SetKMType()
-        Dim mKM As KMTronicDevice = CType(mCurrentDevice, KMTronicDevice)
-        If mKM IsNot Nothing Then
+        Dim lKMTronicDevice As KMTronicDevice = CType(mCurrentDevice, KMTronicDevice)
+        If lKMTronicDevice IsNot Nothing Then
             If optKMUDP.Checked Then
-                mKM.KMTronicDeviceType = KMTronicDevice.DeviceTypeEnum.UDP
+                lKMTronicDevice.KMTronicDeviceType = KMTronicDevice.DeviceTypeEnum.UDP
                 Me.pnlKMUDP.Visible = True
                 Me.pnlKMUSB.Visible = False
             Else
-                mKM.KMTronicDeviceType = KMTronicDevice.DeviceTypeEnum.USB
+                lKMTronicDevice.KMTronicDeviceType = KMTronicDevice.DeviceTypeEnum.USB
                 Me.pnlKMUDP.Visible = False
                 Me.pnlKMUSB.Visible = True
             End If
@@ -275,9 +275,9 @@ Partial Public Class frmConfiguration
 
     Private Sub grdMain_CellContentClick(sender As Object, e As DataGridViewCellEventArgs) Handles grdMain.CellContentClick
         ' Column 5 opens the line-time dialog. RowIndex >= 0 ignores clicks on the header row.
-        If e.ColumnIndex = 5 AndAlso e.RowIndex >= 0 Then
-            Dim mHVW As VirtualNetworkDevice = TryCast(Me.mCurrentDevice, VirtualNetworkDevice)
-            If mHVW IsNot Nothing Then
+        If e.ColumnIndex = ColumnVNDTime AndAlso e.RowIndex >= 0 Then
+            Dim lNetworkDevice As VirtualNetworkDevice = TryCast(Me.mCurrentDevice, VirtualNetworkDevice)
+            If lNetworkDevice IsNot Nothing Then
 
                 Using dlg As frmVNDLineTime = New frmVNDLineTime()
                     dlg.Text = String.Format("Line Command Times [Line {0}]", e.RowIndex + 1)
@@ -289,7 +289,7 @@ Partial Public Class frmConfiguration
                     cmd.LineNumber = e.RowIndex + 1
                     ' Grid row i shows line i + 1, because line numbers are 1-based. If several
                     ' commands share a line number, only the first is used.
-                    Dim commandLine As VNDLineCommand = (From lc As VNDLineCommand In mHVW.LineCommands Where lc.LineNumber = e.RowIndex + 1).FirstOrDefault()
+                    Dim commandLine As VNDLineCommand = (From lc As VNDLineCommand In lNetworkDevice.LineCommands Where lc.LineNumber = e.RowIndex + 1).FirstOrDefault()
                     If commandLine IsNot Nothing Then
                         cmd.TimeType = commandLine.TimeType
                         cmd.OffCommand = commandLine.OffCommand
@@ -308,7 +308,7 @@ Partial Public Class frmConfiguration
                             ' its items.
                             commandLine.Times = cmd.Times
                         Else
-                            mHVW.LineCommands.Add(cmd)
+                            lNetworkDevice.LineCommands.Add(cmd)
                         End If
                         ' Redrawn so the grey or white colouring reflects the new TimeType.
                         ShowDeviceDetails(mCurrentDevice)
@@ -346,18 +346,18 @@ Partial Public Class frmConfiguration
     ''' </summary>
     Private Sub optTextMatchSingle_CheckedChanged(sender As Object, e As EventArgs) Handles optTextMatchSingle.CheckedChanged
         If mCurrentDevice.Type = HardwareDeviceTypeEnum.VirtualNetworkDevice Then
-            Dim mHVW As VirtualNetworkDevice = CType(mCurrentDevice, VirtualNetworkDevice)
-            mHVW.StringMatchMode = If(optTextMatchSingle.Checked, VirtualNetworkDevice.StringMatchEnum.Single, VirtualNetworkDevice.StringMatchEnum.Advanced)
-            ShowTextMatchModeColumns(mHVW.StringMatchMode = VirtualNetworkDevice.StringMatchEnum.Advanced)
+            Dim lNetworkDevice As VirtualNetworkDevice = CType(mCurrentDevice, VirtualNetworkDevice)
+            lNetworkDevice.StringMatchMode = If(optTextMatchSingle.Checked, VirtualNetworkDevice.StringMatchEnum.Single, VirtualNetworkDevice.StringMatchEnum.Advanced)
+            ShowTextMatchModeColumns(lNetworkDevice.StringMatchMode = VirtualNetworkDevice.StringMatchEnum.Advanced)
             Me.BeenEdited = True
         End If
     End Sub
 
     Private Sub optTextMatchAdvanced_CheckedChanged(sender As Object, e As EventArgs) Handles optTextMatchAdvanced.CheckedChanged
         If mCurrentDevice.Type = HardwareDeviceTypeEnum.VirtualNetworkDevice Then
-            Dim mHVW As VirtualNetworkDevice = CType(mCurrentDevice, VirtualNetworkDevice)
-            mHVW.StringMatchMode = If(optTextMatchSingle.Checked, VirtualNetworkDevice.StringMatchEnum.Single, VirtualNetworkDevice.StringMatchEnum.Advanced)
-            ShowTextMatchModeColumns(mHVW.StringMatchMode = VirtualNetworkDevice.StringMatchEnum.Advanced)
+            Dim lNetworkDevice As VirtualNetworkDevice = CType(mCurrentDevice, VirtualNetworkDevice)
+            lNetworkDevice.StringMatchMode = If(optTextMatchSingle.Checked, VirtualNetworkDevice.StringMatchEnum.Single, VirtualNetworkDevice.StringMatchEnum.Advanced)
+            ShowTextMatchModeColumns(lNetworkDevice.StringMatchMode = VirtualNetworkDevice.StringMatchEnum.Advanced)
             Me.BeenEdited = True
         End If
     End Sub
@@ -367,10 +367,10 @@ Partial Public Class frmConfiguration
     ''' On/Off expression boxes are disabled instead.
     ''' </summary>
     Private Sub ShowTextMatchModeColumns(ByVal isAdvanced As Boolean)
-        grdMain.Columns(7).Visible = isAdvanced
-        grdMain.Columns(8).Visible = isAdvanced
-        grdMain.Columns(6).Visible = isAdvanced
-        grdMain.Columns(5).Visible = isAdvanced
+        grdMain.Columns(ColumnVNDOn).Visible = isAdvanced
+        grdMain.Columns(ColumnVNDOff).Visible = isAdvanced
+        grdMain.Columns(ColumnVNDTimeInfo).Visible = isAdvanced
+        grdMain.Columns(ColumnVNDTime).Visible = isAdvanced
         SetAdvancedMatchLineColours()
         ' Column widths are recalculated because hiding or showing columns changes the layout.
         grdMain_Resize(grdMain, EventArgs.Empty)
@@ -386,15 +386,15 @@ Partial Public Class frmConfiguration
     ''' the cells that advanced mode greys.
     ''' </summary>
     Private Sub SetAdvancedMatchLineColours()
-        Dim mHVN As VirtualNetworkDevice = TryCast(Me.mCurrentDevice, VirtualNetworkDevice)
-        If mHVN Is Nothing OrElse mHVN.StringMatchMode = VirtualNetworkDevice.StringMatchEnum.Single Then
+        Dim lNetworkDevice As VirtualNetworkDevice = TryCast(Me.mCurrentDevice, VirtualNetworkDevice)
+        If lNetworkDevice Is Nothing OrElse lNetworkDevice.StringMatchMode = VirtualNetworkDevice.StringMatchEnum.Single Then
             'Reset all matching-field backgrounds to white
             For i = 0 To Me.mCurrentDevice.Lines.Count - 1
-                grdMain.Rows(i).Cells(1).Style.BackColor = System.Drawing.Color.FromArgb(255, Drawing.Color.White)
-                grdMain.Rows(i).Cells(7).Style.BackColor = System.Drawing.Color.FromArgb(255, Drawing.Color.White)
-                grdMain.Rows(i).Cells(8).Style.BackColor = System.Drawing.Color.FromArgb(255, Drawing.Color.White)
-                grdMain.Rows(i).Cells(6).Style.BackColor = System.Drawing.Color.FromArgb(255, Drawing.Color.White)
-                grdMain.Rows(i).Cells(4).Style.BackColor = System.Drawing.Color.FromArgb(255, Drawing.Color.White)
+                grdMain.Rows(i).Cells(ColumnType).Style.BackColor = System.Drawing.Color.FromArgb(255, Drawing.Color.White)
+                grdMain.Rows(i).Cells(ColumnVNDOn).Style.BackColor = System.Drawing.Color.FromArgb(255, Drawing.Color.White)
+                grdMain.Rows(i).Cells(ColumnVNDOff).Style.BackColor = System.Drawing.Color.FromArgb(255, Drawing.Color.White)
+                grdMain.Rows(i).Cells(ColumnVNDTimeInfo).Style.BackColor = System.Drawing.Color.FromArgb(255, Drawing.Color.White)
+                grdMain.Rows(i).Cells(ColumnDescription).Style.BackColor = System.Drawing.Color.FromArgb(255, Drawing.Color.White)
             Next
             Exit Sub
         End If
@@ -402,22 +402,22 @@ Partial Public Class frmConfiguration
         'Line-based timer needs to check if activation is disabled for the one line
         For i = 0 To Me.mCurrentDevice.Lines.Count - 1
             Dim lineNo = i + 1
-            Dim lineCmd As VNDLineCommand = (From c As VNDLineCommand In mHVN.LineCommands Where c.LineNumber = lineNo).FirstOrDefault()
+            Dim lineCmd As VNDLineCommand = (From c As VNDLineCommand In lNetworkDevice.LineCommands Where c.LineNumber = lineNo).FirstOrDefault()
             If lineCmd Is Nothing OrElse lineCmd.TimeType = VNDLineCommand.LineTimeEnum.None Then
                 ' &HE0 = 224, so lines with no schedule show as RGB(224, 224, 224).
                 Dim greyLevel = &HE0
-                grdMain.Rows(i).Cells(1).Style.BackColor = System.Drawing.Color.FromArgb(255, Drawing.Color.FromArgb(255, greyLevel, greyLevel, greyLevel))
-                grdMain.Rows(i).Cells(7).Style.BackColor = System.Drawing.Color.FromArgb(255, Drawing.Color.FromArgb(255, greyLevel, greyLevel, greyLevel))
-                grdMain.Rows(i).Cells(8).Style.BackColor = System.Drawing.Color.FromArgb(255, Drawing.Color.FromArgb(255, greyLevel, greyLevel, greyLevel))
-                grdMain.Rows(i).Cells(6).Style.BackColor = System.Drawing.Color.FromArgb(255, Drawing.Color.FromArgb(255, greyLevel, greyLevel, greyLevel))
-                grdMain.Rows(i).Cells(4).Style.BackColor = System.Drawing.Color.FromArgb(255, Drawing.Color.FromArgb(255, greyLevel, greyLevel, greyLevel))
+                grdMain.Rows(i).Cells(ColumnType).Style.BackColor = System.Drawing.Color.FromArgb(255, Drawing.Color.FromArgb(255, greyLevel, greyLevel, greyLevel))
+                grdMain.Rows(i).Cells(ColumnVNDOn).Style.BackColor = System.Drawing.Color.FromArgb(255, Drawing.Color.FromArgb(255, greyLevel, greyLevel, greyLevel))
+                grdMain.Rows(i).Cells(ColumnVNDOff).Style.BackColor = System.Drawing.Color.FromArgb(255, Drawing.Color.FromArgb(255, greyLevel, greyLevel, greyLevel))
+                grdMain.Rows(i).Cells(ColumnVNDTimeInfo).Style.BackColor = System.Drawing.Color.FromArgb(255, Drawing.Color.FromArgb(255, greyLevel, greyLevel, greyLevel))
+                grdMain.Rows(i).Cells(ColumnDescription).Style.BackColor = System.Drawing.Color.FromArgb(255, Drawing.Color.FromArgb(255, greyLevel, greyLevel, greyLevel))
             Else
                 'Reset to white
-                grdMain.Rows(i).Cells(1).Style.BackColor = System.Drawing.Color.FromArgb(255, Drawing.Color.White)
-                grdMain.Rows(i).Cells(7).Style.BackColor = System.Drawing.Color.FromArgb(255, Drawing.Color.White)
-                grdMain.Rows(i).Cells(8).Style.BackColor = System.Drawing.Color.FromArgb(255, Drawing.Color.White)
-                grdMain.Rows(i).Cells(6).Style.BackColor = System.Drawing.Color.FromArgb(255, Drawing.Color.White)
-                grdMain.Rows(i).Cells(4).Style.BackColor = System.Drawing.Color.FromArgb(255, Drawing.Color.White)
+                grdMain.Rows(i).Cells(ColumnType).Style.BackColor = System.Drawing.Color.FromArgb(255, Drawing.Color.White)
+                grdMain.Rows(i).Cells(ColumnVNDOn).Style.BackColor = System.Drawing.Color.FromArgb(255, Drawing.Color.White)
+                grdMain.Rows(i).Cells(ColumnVNDOff).Style.BackColor = System.Drawing.Color.FromArgb(255, Drawing.Color.White)
+                grdMain.Rows(i).Cells(ColumnVNDTimeInfo).Style.BackColor = System.Drawing.Color.FromArgb(255, Drawing.Color.White)
+                grdMain.Rows(i).Cells(ColumnDescription).Style.BackColor = System.Drawing.Color.FromArgb(255, Drawing.Color.White)
             End If
         Next
     End Sub

@@ -2,8 +2,6 @@ Imports System.IO.Ports
 Imports System.ServiceModel
 
 Imports GaldeLio.Common5
-Imports GaldeLio.Common5.Logging
-Imports GaldeLio.Common5.User_Settings
 Imports GaldeLio.HardwareServiceCore5
 Imports GaldeLio.HardwareServiceCore5.XKeysApi
 
@@ -20,7 +18,7 @@ Partial Public Class frmConfiguration
 
 #Region "Variables"
 
-    Private mServicePort As Integer = 12542
+    Private mServicePort As Integer = Hardware.DefaultPort
 
 #End Region
 
@@ -159,9 +157,9 @@ Partial Public Class frmConfiguration
 
         ' Place the frame to the right of the tree, with the same top and height. Its width fills
         ' the rest of the client area less the same margin.
-        Me.fraConfig.Left = Me.tvwHardware.Left + Me.tvwHardware.Width + Icon_XKeys
+        Me.fraConfig.Left = Me.tvwHardware.Left + Me.tvwHardware.Width + 10
         Me.fraConfig.Top = Me.tvwHardware.Top
-        Me.fraConfig.Width = Me.ClientSize.Width - Me.fraConfig.Left - Icon_XKeys
+        Me.fraConfig.Width = Me.ClientSize.Width - Me.fraConfig.Left - 10
         Me.fraConfig.Height = Me.tvwHardware.Height
 
         Me.pnlKMUDP.Left = Me.pnlKMUSB.Left
@@ -267,17 +265,17 @@ Partial Public Class frmConfiguration
 
                 ' A line with no command entry shows blank ON, OFF and Time Type cells.
                 If lineCommand Is Nothing Then
-                    row.Cells(7).Value = ""
-                    row.Cells(8).Value = ""
-                    row.Cells(6).Value = ""
+                    row.Cells(ColumnVNDOn).Value = ""
+                    row.Cells(ColumnVNDOff).Value = ""
+                    row.Cells(ColumnVNDTimeInfo).Value = ""
                 Else
-                    row.Cells(7).Value = lineCommand.OnCommand
-                    row.Cells(8).Value = lineCommand.OffCommand
+                    row.Cells(ColumnVNDOn).Value = lineCommand.OnCommand
+                    row.Cells(ColumnVNDOff).Value = lineCommand.OffCommand
                     ' TimeType 0 shows "Never", 1 "Always" and 2 "Specific". Any other value is
                     ' outside Choose's range, and Choose then returns Nothing.
-                    row.Cells(6).Value = Choose(Val(lineCommand.TimeType) + 1, "Never", "Always", "Specific")
+                    row.Cells(ColumnVNDTimeInfo).Value = Choose(Val(lineCommand.TimeType) + 1, "Never", "Always", "Specific")
                 End If
-                row.Cells(5).Value = "Edit..."
+                row.Cells(ColumnVNDTime).Value = "Edit..."
                 row = Nothing
             Next
 
@@ -295,7 +293,7 @@ Partial Public Class frmConfiguration
             Select Case e.ColumnIndex
                 ' The cell's current colour is offered as the starting choice. A result equal to
                 ' it counts as no change, so BeenEdited stays as it was.
-                Case 2
+                Case ColumnColor
                     newColour = GetColour(Me.grdMain.Rows(e.RowIndex).Cells(e.ColumnIndex).Style.SelectionBackColor)
                     If newColour.Equals(Me.grdMain.Rows(e.RowIndex).Cells(e.ColumnIndex).Style.SelectionBackColor) = False Then
                         ' Both colours are set so the chosen colour still shows while the cell is
@@ -305,7 +303,7 @@ Partial Public Class frmConfiguration
                         Me.BeenEdited = True
                     End If
 
-                Case 4
+                Case ColumnDescription
                     ShowEditControl(True, False)
             End Select
 
@@ -318,7 +316,7 @@ Partial Public Class frmConfiguration
         If e.Button = System.Windows.Forms.MouseButtons.Left Then
 
             Select Case e.ColumnIndex
-                Case 3
+                Case ColumnActiveLow
                     ' Active Low
                     If e.RowIndex > -1 Then
                         Dim cell As DataGridViewCell
@@ -337,7 +335,7 @@ Partial Public Class frmConfiguration
                         End If
                     End If
 
-                Case 7
+                Case ColumnVNDOn
 
                     ' On command
                     If e.RowIndex >= 0 Then
@@ -380,7 +378,7 @@ Partial Public Class frmConfiguration
                     End If
 
 
-                Case 8
+                Case ColumnVNDOff
 
                     ' Off command
                     If e.RowIndex >= 0 Then
@@ -477,23 +475,23 @@ Partial Public Class frmConfiguration
 
         If e.RowIndex > -1 Then
             Select Case e.ColumnIndex
-                Case 3
+                Case ColumnActiveLow
 
                     Dim oldTF As Boolean
                     Dim line As Integer
 
                     ' Every row in the dragged range takes the opposite of the start row's value.
                     ' Rows do not each flip; they all end up the same.
-                    oldTF = (CStr(Me.grdMain.Rows(mSelectionStartRow).Cells(3).Value) = "Y")
+                    oldTF = (CStr(Me.grdMain.Rows(mSelectionStartRow).Cells(ColumnActiveLow).Value) = "Y")
                     ' For an upward drag, e.RowIndex is below the start row, so this loop runs no
                     ' times.
                     For line = mSelectionStartRow To e.RowIndex
-                        Me.grdMain.Rows(line).Cells(3).Value = IIf(oldTF = False, "Y", "")
+                        Me.grdMain.Rows(line).Cells(ColumnActiveLow).Value = IIf(oldTF = False, "Y", "")
                     Next line
 
                     Me.BeenEdited = True
 
-                Case 4
+                Case ColumnDescription
 
                     ShowEditControl(True, False)
             End Select
@@ -511,7 +509,7 @@ Partial Public Class frmConfiguration
         'Irrespective of what side of the mouse button must turn off the textbox
         Me.txtEdit.Visible = False
         Select Case e.ColumnIndex
-            Case 2
+            Case ColumnColor
                 If e.Button = System.Windows.Forms.MouseButtons.Left Then
                     If MsgBox("Do you want to set the colour for all lines on this device ?", MsgBoxStyle.DefaultButton2 + MsgBoxStyle.Question + MsgBoxStyle.YesNo, My.Application.Info.Title) = MsgBoxResult.Yes Then
                         ' Color.Empty is taken to mean no colour was chosen, and then nothing is
@@ -522,8 +520,8 @@ Partial Public Class frmConfiguration
                             Dim line As Integer
 
                             For line = 0 To Me.grdMain.Rows.Count - 1
-                                Me.grdMain.Rows(line).Cells(2).Style.BackColor = newColour
-                                Me.grdMain.Rows(line).Cells(2).Style.SelectionBackColor = newColour
+                                Me.grdMain.Rows(line).Cells(ColumnColor).Style.BackColor = newColour
+                                Me.grdMain.Rows(line).Cells(ColumnColor).Style.SelectionBackColor = newColour
                             Next
                             Me.BeenEdited = True
                         End If
@@ -531,24 +529,24 @@ Partial Public Class frmConfiguration
                     End If
                 End If
 
-            Case 3
+            Case ColumnActiveLow
                 If MsgBox("Do you want to invert Active Low for all lines on this device ?", MsgBoxStyle.DefaultButton2 + MsgBoxStyle.Question + MsgBoxStyle.YesNo, My.Application.Info.Title) = MsgBoxResult.Yes Then
                     If e.Button = System.Windows.Forms.MouseButtons.Left Then
                         ' Invert LOW 
                         Dim line As Integer
 
                         For line = 0 To Me.grdMain.Rows.Count - 1
-                            If Me.grdMain.Rows(line).Cells(3).Value = "Y" Then
-                                Me.grdMain.Rows(line).Cells(3).Value = ""
+                            If Me.grdMain.Rows(line).Cells(ColumnActiveLow).Value = "Y" Then
+                                Me.grdMain.Rows(line).Cells(ColumnActiveLow).Value = ""
                             Else
-                                Me.grdMain.Rows(line).Cells(3).Value = "Y"
+                                Me.grdMain.Rows(line).Cells(ColumnActiveLow).Value = "Y"
                             End If
                             Me.BeenEdited = True
                         Next
                     End If
                 End If
 
-            Case 4
+            Case ColumnDescription
                 ' Change the Line Times length
                 If e.Button = System.Windows.Forms.MouseButtons.Right Then
                     Dim headerRectangle As Rectangle
@@ -573,7 +571,7 @@ Partial Public Class frmConfiguration
         If Me.grdMain.SelectedCells.Count > 0 Then
             For Each cell In Me.grdMain.SelectedCells
                 Select Case cell.ColumnIndex
-                    Case 3
+                    Case ColumnActiveLow
 
                         Select Case e.KeyCode
                             ' Backspace clears Active Low on every selected column-3 cell. Space
@@ -591,7 +589,7 @@ Partial Public Class frmConfiguration
                                 End If
                         End Select
 
-                    Case 4
+                    Case ColumnDescription
 
                         If e.KeyCode = Keys.F2 Then
                             ShowEditControl(True, False)
@@ -636,7 +634,7 @@ Partial Public Class frmConfiguration
 
         ' Only the Type column toggles. These device types allow it: virtual Masterswitch, virtual
         ' network, and XKeys matrix. Any other device type leaves without changing anything.
-        If e.ColumnIndex = 1 Then
+        If e.ColumnIndex = ColumnType Then
 
             Select Case mCurrentDevice.Type
                 Case HardwareDeviceTypeEnum.Virtual_Masterswitch_3,
@@ -664,7 +662,7 @@ Partial Public Class frmConfiguration
         If (mCurrentDevice.Type = HardwareDeviceTypeEnum.XKeys_10) = False OrElse
             (line >= 5 AndAlso line <= 14) Then
 
-            If e.ColumnIndex = 1 Then
+            If e.ColumnIndex = ColumnType Then
 
                 For Each cLine In mCurrentDevice.Lines
                     If cLine.LineIndex = line Then

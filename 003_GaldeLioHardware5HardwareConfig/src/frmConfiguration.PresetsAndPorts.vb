@@ -264,8 +264,8 @@ Partial Public Class frmConfiguration
         Else
           newColor = SystemColors.Control
         End If
-        grdMain.Rows(hwe.DeviceLineIndex - 1).Cells(0).Style.BackColor = newColor
-        grdMain.Rows(hwe.DeviceLineIndex - 1).Cells(0).Style.SelectionBackColor = newColor
+        grdMain.Rows(hwe.DeviceLineIndex - 1).Cells(ColumnLine).Style.BackColor = newColor
+        grdMain.Rows(hwe.DeviceLineIndex - 1).Cells(ColumnLine).Style.SelectionBackColor = newColor
       End If
     Next
   End Sub
