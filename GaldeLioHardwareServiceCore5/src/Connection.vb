@@ -203,7 +203,6 @@ Public NotInheritable Class Connection
 
     Public Function Disconnect() As HardwareReturnCodeEnum
         ___BRDebug.EnterMethod()
-        Dim T As String
         If Me.ConnectionState = HardwareCommunicationState.Opened Then
             'Unsubscribe from all my subscriptions
             For Each S As ClientLineSubscription In LineConnections
@@ -218,35 +217,29 @@ Public NotInheritable Class Connection
 
             Next
 
-            T = "Unregistering..."
-            ___BRDebug.Append(T)
+            ___BRDebug.Append("Unregistering...")
 
             'warn server we're going
             Try
                 mServerChannel.UnRegister(mClientHandle, True)
             Catch ex As Exception
-                T = "Error unregistering: " & ex.Message
-                ___BRDebug.Append(T)
+                ___BRDebug.Append("Error unregistering: " & ex.Message)
             End Try
 
         End If
 
         Try
-            T = "Aborting server channel"
-            ___BRDebug.Append(T)
-            Dim S As IHardwareServer = mServerChannel 'copy the reference
+            ___BRDebug.Append("Aborting server channel")
 
             Try
-                T = "Closing server channel factory"
-                ___BRDebug.Append(T)
+                ___BRDebug.Append("Closing server channel factory")
                 mChannelFactory.Abort()
 
                 mState = HardwareClientConnectionStateEnum.Disconnected
                 Disconnect = HardwareReturnCodeEnum.OK
                 RaiseEvent Disconnected(Me, EventArgs.Empty)
             Catch ex As Exception
-                T = "Error (inner): " & ex.Message
-                ___BRDebug.Append(T)
+                ___BRDebug.Append("Error (inner): " & ex.Message)
                 mState = HardwareClientConnectionStateEnum.Invalid
                 Disconnect = HardwareReturnCodeEnum.CommunicationError
             Finally
@@ -254,8 +247,7 @@ Public NotInheritable Class Connection
             End Try
 
         Catch ex As Exception
-            T = "Error (outer): " & ex.Message
-            ___BRDebug.Append(T)
+            ___BRDebug.Append("Error (outer): " & ex.Message)
             mState = HardwareClientConnectionStateEnum.Invalid
             Disconnect = HardwareReturnCodeEnum.CommunicationError
         End Try

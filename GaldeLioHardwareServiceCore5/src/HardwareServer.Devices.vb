@@ -221,8 +221,6 @@ Partial Public NotInheritable Class HardwareServer
         Dim Result As New List(Of DeviceBase)
         Dim Ports() As String
 
-        Dim Ref As Integer = DeviceBase.DeviceBaseIndexRS232
-
         Ports = SerialPort.GetPortNames()
 
         For Each p As String In Ports
@@ -233,7 +231,6 @@ Partial Public NotInheritable Class HardwareServer
                     .Availability = AvailabilityEnum.Disabled
                 }
             Result.Add(newSerial)
-            Ref += 1
         Next
 
         Return Result
@@ -249,8 +246,6 @@ Partial Public NotInheritable Class HardwareServer
         Dim Result As New List(Of DeviceBase)
         Dim Ports() As String
 
-        Dim Ref As Integer = DeviceBase.DeviceBaseIndexKMTronic
-
         Ports = SerialPort.GetPortNames()
 
         For Each p As String In Ports
@@ -261,7 +256,6 @@ Partial Public NotInheritable Class HardwareServer
                     .Availability = AvailabilityEnum.Disabled
                 }
             Result.Add(newKMTronic)
-            Ref += 1
         Next
 
         Return Result
