@@ -48,8 +48,7 @@ Public Class frmVNDLineCommand
             f.txtEdit.Text = WebUtility.UrlDecode(txtEdit.Text)
             f.txtEdit.SelectionStart = f.txtEdit.TextLength
             If f.ShowDialog(Me) = DialogResult.OK Then
-                Dim s As String = WebUtility.UrlEncode(f.txtEdit.Text)
-                s = f.EncodedText
+                Dim s As String = f.EncodedText
                 ' UrlEncode turns spaces into "+", and this puts them back as plain spaces; a
                 ' typed "+" is already "%2B" and stays, so "a b+c" becomes "a b%2Bc".
                 s = s.Replace("+", " ")
