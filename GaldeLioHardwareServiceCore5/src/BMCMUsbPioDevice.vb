@@ -189,12 +189,11 @@ Public Class BmcmUsbPioDevice
             Return False
         End If
 
-        Dim th As XElement = node
         Dim res As Boolean
         EnterMethod()
 
         Try
-            DeviceIdOrSerial = If(th.Descendants(XName.Get("deviceIdOrSerial", "")).ElementAtOrDefault(0).Value, "")
+            DeviceIdOrSerial = If(node.Descendants(XName.Get("deviceIdOrSerial", "")).ElementAtOrDefault(0).Value, "")
             res = True
 
         Catch ex As Exception
@@ -277,10 +276,9 @@ Public Class BmcmUsbPioDevice
                 pos = index * 8 + lineNr + 1
                 Dim l As Line = Lines.Where(Function(line) line.LineType = HardwareLineTypeEnum.Input AndAlso line.LineIndex = pos).FirstOrDefault
                 If l IsNot Nothing Then
-                    Dim ln As Line = l
                     ' CInt(2 ^ lineNr) is the single-bit mask 1, 2, 4 up to 128.
                     Dim nowIsOn As Boolean = res.Item(CInt(2 ^ lineNr))
-                    If ln.ActiveLow Then
+                    If l.ActiveLow Then
                         nowIsOn = Not nowIsOn
                     End If
                     Dim newState As HardwareLineStateEnum = If(nowIsOn, HardwareLineStateEnum.Set, HardwareLineStateEnum.Clear)
@@ -318,9 +316,8 @@ Public Class BmcmUsbPioDevice
                 pos = index * 8 + lineNr + 1
                 Dim l As Line = Lines.Where(Function(line) line.LineType = HardwareLineTypeEnum.Output AndAlso line.LineIndex = pos).FirstOrDefault
                 If l IsNot Nothing Then
-                    Dim ln As Line = l
                     Dim nowIsOn As Boolean = res.Item(CInt(2 ^ lineNr))
-                    If ln.ActiveLow Then
+                    If l.ActiveLow Then
                         nowIsOn = Not nowIsOn
                     End If
                     Dim newState As HardwareLineStateEnum = If(nowIsOn, HardwareLineStateEnum.Set, HardwareLineStateEnum.Clear)
