@@ -391,7 +391,7 @@ Partial Public NotInheritable Class HardwareServer
 
         ' A client is treated as dead after 2.5 minutes with no successful contact. For
         ' example, last contact at 10:00:00 UTC means it is dropped by a check after 10:02:30.
-        mBadClients.AddRange(mClients.Where(Function(c) (c IsNot Nothing) AndAlso (c.LastCommunicationTime.AddMinutes(2.5) < DateTime.UtcNow) AndAlso Not mBadClients.Contains(c)))
+        mBadClients.AddRange(mClients.Where(Function(c) (c IsNot Nothing) AndAlso (c.LastCommunicationTime.AddMinutes(ClientExpiryTimeoutMins) < DateTime.UtcNow) AndAlso Not mBadClients.Contains(c)))
         Dim debugtext As String
 
         ' abort any TCP channels that appear to have died
@@ -450,7 +450,7 @@ Partial Public NotInheritable Class HardwareServer
             ' ToList takes a snapshot first, because entries are removed from _SrClients
             ' inside this loop. Removing items from the live list while enumerating it would
             ' throw InvalidOperationException.
-            For Each httpClient As ClientConnectionInfo In _SrClients.Where(Function(client) client.LastCommunicationTime.AddMinutes(2.5) < DateTime.UtcNow).ToList
+            For Each httpClient As ClientConnectionInfo In _SrClients.Where(Function(client) client.LastCommunicationTime.AddMinutes(ClientExpiryTimeoutMins) < DateTime.UtcNow).ToList
                 debugtext = $"removing dead http client {httpClient.ClientHandle} '{httpClient.TheirConnectionReference}'"
                 ___BRDebug.Append(debugtext, DebugMode.Normal, DebugIndent.None)
                 _SrClients.Remove(httpClient)
