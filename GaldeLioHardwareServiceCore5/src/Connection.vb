@@ -138,8 +138,7 @@ Public NotInheritable Class Connection
             End Select
             mState = If(Connect = HardwareReturnCodeEnum.OK, HardwareClientConnectionStateEnum.Connected, HardwareClientConnectionStateEnum.Disconnected)
         Catch ex As Exception
-            Dim Temp As String = ex.Message
-            ___BRDebug.Append(Temp)
+            ___BRDebug.Append(ex.Message)
             mLastError = ex.Message
             mChannelFactory?.Abort()
             Connect = HardwareReturnCodeEnum.CommunicationError
@@ -258,8 +257,7 @@ Public NotInheritable Class Connection
         Try
             Return mServerChannel.GetAvailableHardware
         Catch ex As Exception
-            Dim Temp As String = ex.Message
-            ___BRDebug.Append(Temp)
+            ___BRDebug.Append(ex.Message)
             mLastError = ex.Message
             Return Nothing
         End Try
@@ -270,8 +268,7 @@ Public NotInheritable Class Connection
         Try
             Return mServerChannel.QueryHardware
         Catch ex As Exception
-            Dim Temp As String = ex.Message
-            ___BRDebug.Append(Temp)
+            ___BRDebug.Append(ex.Message)
             mLastError = ex.Message
             Return Nothing
         End Try
@@ -283,8 +280,7 @@ Public NotInheritable Class Connection
         Try
             Return mServerChannel.QueryHardware2
         Catch ex As Exception
-            Dim Temp As String = ex.Message
-            ___BRDebug.Append(Temp)
+            ___BRDebug.Append(ex.Message)
             mLastError = ex.Message
             Return Nothing
         End Try
@@ -295,8 +291,7 @@ Public NotInheritable Class Connection
         Try
             Return mServerChannel.QueryHardware3
         Catch ex As Exception
-            Dim Temp As String = ex.Message
-            ___BRDebug.Append(Temp)
+            ___BRDebug.Append(ex.Message)
             mLastError = ex.Message
             Return Nothing
         End Try
@@ -308,8 +303,7 @@ Public NotInheritable Class Connection
         Try
             Return mServerChannel.QueryHardwareSlim
         Catch ex As Exception
-            Dim Temp As String = ex.Message
-            ___BRDebug.Append(Temp)
+            ___BRDebug.Append(ex.Message)
             mLastError = ex.Message
             Return Nothing
         End Try
@@ -320,8 +314,7 @@ Public NotInheritable Class Connection
         Try
             GetLineState = mServerChannel.GetLineState(mClientHandle, ServiceDeviceNumber, LineNumber)
         Catch ex As Exception
-            Dim Temp As String = ex.Message
-            ___BRDebug.Append(Temp)
+            ___BRDebug.Append(ex.Message)
             mLastError = ex.Message
             Return HardwareLineStateEnum.Invalid
         End Try
@@ -331,8 +324,7 @@ Public NotInheritable Class Connection
         Try
             GetLineIsOn = mServerChannel.GetLineIsOn(mClientHandle, ServiceDeviceNumber, LineNumber)
         Catch ex As Exception
-            Dim Temp As String = ex.Message
-            ___BRDebug.Append(Temp)
+            ___BRDebug.Append(ex.Message)
             mLastError = ex.Message
             Return False
         End Try
@@ -342,8 +334,7 @@ Public NotInheritable Class Connection
         Try
             Return mServerChannel.RegisterHeartbeatLine(mClientHandle, ServiceDeviceNumber, LineNumber)
         Catch ex As Exception
-            Dim Temp As String = ex.Message
-            ___BRDebug.Append(Temp)
+            ___BRDebug.Append(ex.Message)
             mLastError = ex.Message
             Return HardwareReturnCodeEnum.CommunicationError
         End Try
@@ -353,8 +344,7 @@ Public NotInheritable Class Connection
         Try
             Return mServerChannel.UnregisterHeartbeatLine(mClientHandle, ServiceDeviceNumber, LineNumber)
         Catch ex As Exception
-            Dim Temp As String = ex.Message
-            ___BRDebug.Append(Temp)
+            ___BRDebug.Append(ex.Message)
             mLastError = ex.Message
             Return HardwareReturnCodeEnum.CommunicationError
         End Try
@@ -365,8 +355,7 @@ Public NotInheritable Class Connection
         Try
             Return mServerChannel.SetHardwareLine(mClientHandle, ServiceDeviceNumber, LineNumber, newState, PulseDuration)
         Catch ex As Exception
-            Dim Temp As String = ex.Message
-            ___BRDebug.Append(Temp)
+            ___BRDebug.Append(ex.Message)
             mLastError = ex.Message
             Return HardwareReturnCodeEnum.CommunicationError
         End Try
@@ -376,8 +365,7 @@ Public NotInheritable Class Connection
         Try
             Return mServerChannel.Subscribe(mClientHandle, ServiceDeviceNumber, LineNumber)
         Catch ex As Exception
-            Dim Temp As String = ex.Message
-            ___BRDebug.Append(Temp)
+            ___BRDebug.Append(ex.Message)
             mLastError = ex.Message
             Return HardwareReturnCodeEnum.CommunicationError
         End Try
@@ -386,8 +374,7 @@ Public NotInheritable Class Connection
         Try
             Return mServerChannel.SubscribeWithStateReturn(mClientHandle, ServiceDeviceNumber, LineNumber, currentState)
         Catch ex As Exception
-            Dim Temp As String = ex.Message
-            ___BRDebug.Append(Temp)
+            ___BRDebug.Append(ex.Message)
             mLastError = ex.Message
             Return HardwareReturnCodeEnum.CommunicationError
         End Try
@@ -396,8 +383,7 @@ Public NotInheritable Class Connection
         Try
             Return mServerChannel.Unsubscribe(mClientHandle, ServiceDeviceNumber, LineNumber)
         Catch ex As Exception
-            Dim Temp As String = ex.Message
-            ___BRDebug.Append(Temp)
+            ___BRDebug.Append(ex.Message)
             mLastError = ex.Message
             Return HardwareReturnCodeEnum.CommunicationError
         End Try
